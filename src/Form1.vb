@@ -368,6 +368,7 @@ Public Class Form1
             AdressNetwork = _settings.NetworkAddress
         End If
         _settings.RecordingRoot = $"\\{AdressNetwork}\recordCall"
+        ActiveSettings = _settings
         _recordingManager = New RecordingManager(_settings.RecordingRoot)
         _fileLogger = New FileLogger(_settings.LogDirectory)
         _incomingRingPlayer = New Media.SoundPlayer()
@@ -1304,7 +1305,7 @@ Public Class Form1
 
 
     Private Sub btnLevelSupportApi_Click(sender As Object, e As EventArgs) Handles btnLevelSupportApi.Click
-        Dim frm As New frmsupportApi
+        Dim frm As New frmlevelsupport(_settings)
         frm.Show()
     End Sub
 

@@ -1,0 +1,31 @@
+#!/usr/bin/env bash
+# Runs SoftPhoneApp, its tests or any command inside a private network namespace whose only
+# interface is loopback, with the stand-ins started there first: MariaDB (for the SQL Server
+# stand-in, stubs/db) and kamailio (the PBX stand-in, stubs/pbx).
+#   stubs/sandbox.sh start      build and open the program (needs a display)
+#   stubs/sandbox.sh test       build everything and run all tests under Xvfb
+#   stubs/sandbox.sh CMD ...    any command in the namespace (e.g. baresip -f DIR)
+set -euo pipefail
+here=$(cd "$(dirname "$0")" && pwd)
+root=$(dirname "$here")
+ns=${SOFTPHONE_NETNS:-softphone}
+export MONO_IOMAP=all MSBUILDDISABLENODEREUSE=1 DOTNET_CLI_TELEMETRY_OPTOUT=1
+
+ip netns list | grep -qw "^$ns" || ip netns add "$ns"
+inns() { ip netns exec "$ns" "$@"; }
+inns ip link set lo up
+inns bash "$here/db/start-mariadb.sh"
+inns bash "$here/pbx/start-kamailio.sh"
+
+case "${1:-start}" in
+  start)
+    dotnet build "$root/src/SoftPhoneApp.vbproj" -nologo -v q
+    cd "$root/src/bin/Debug/net48"
+    exec ip netns exec "$ns" env PATH="$PWD:$PATH" mono SoftPhoneApp.exe ;;
+  test)
+    dotnet build "$root/tests/SoftPhoneApp.Tests/SoftPhoneApp.Tests.vbproj" -nologo -v q
+    exec ip netns exec "$ns" xvfb-run -a dotnet test "$root/tests/SoftPhoneApp.Tests/SoftPhoneApp.Tests.vbproj" --no-build \
+      --logger "trx;LogFileName=results.trx" --results-directory "${SOFTPHONE_RESULTS:-/tmp/softphone-run/results}" ;;
+  *)
+    exec ip netns exec "$ns" "$@" ;;
+esac
