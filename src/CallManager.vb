@@ -300,7 +300,7 @@ Public Class CallManager
     ''' the listening channel.
     ''' </summary>
     Private Function BuildSipUri(uriText As String) As SIPURI
-        Dim sipUri = SIPURI.ParseSIPURI(uriText)
+        Dim sipUri As SIPURI = SIPURI.ParseSIPURI(uriText)
         sipUri.Protocol = GetConfiguredSipProtocol()
         Return sipUri
     End Function

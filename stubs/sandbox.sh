@@ -10,6 +10,7 @@ here=$(cd "$(dirname "$0")" && pwd)
 root=$(dirname "$here")
 ns=${SOFTPHONE_NETNS:-softphone}
 export MONO_IOMAP=all MSBUILDDISABLENODEREUSE=1 DOTNET_CLI_TELEMETRY_OPTOUT=1
+export SOFTPHONE_DB_DIR=${SOFTPHONE_DB_DIR:-/tmp/softphone-mariadb-$ns} SOFTPHONE_RUN=${SOFTPHONE_RUN:-/tmp/softphone-run-$ns}
 
 ip netns list | grep -qw "^$ns" || ip netns add "$ns"
 inns() { ip netns exec "$ns" "$@"; }
@@ -25,7 +26,7 @@ case "${1:-start}" in
   test)
     dotnet build "$root/tests/SoftPhoneApp.Tests/SoftPhoneApp.Tests.vbproj" -nologo -v q
     exec ip netns exec "$ns" xvfb-run -a dotnet test "$root/tests/SoftPhoneApp.Tests/SoftPhoneApp.Tests.vbproj" --no-build \
-      --logger "trx;LogFileName=results.trx" --results-directory "${SOFTPHONE_RESULTS:-/tmp/softphone-run/results}" ;;
+      --logger "trx;LogFileName=results.trx" --results-directory "${SOFTPHONE_RESULTS:-$SOFTPHONE_RUN/results}" ;;
   *)
     exec ip netns exec "$ns" "$@" ;;
 esac

@@ -1,0 +1,99 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Web.Script.Serialization
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Drives the program's forms as a user would: pumps the UI thread's messages, clicks private
+''' controls, answers message boxes and input boxes, and writes profiles beside the program.
+''' The tests run inside the sandbox (stubs/sandbox.sh): kamailio on 127.0.0.1:5060, MariaDB on
+''' 127.0.0.1:3306 (database, user and password "softphone").
+''' </summary>
+Public Module Ui
+    Public ReadOnly BaseDir As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly Property Messages As New List(Of String)
+    Public Property InputBoxAnswer As String
+    Private _watcher As Timer
+
+    Public Function NewSettings(user As String, localPort As Integer) As SoftPhoneSettings
+        Return New SoftPhoneSettings With {
+            .SipServerIp = "127.0.0.1", .SipUsername = user, .SipPassword = "secret", .SipLocalPort = localPort,
+            .DatabaseServer = "127.0.0.1", .DatabaseName = "softphone", .DatabaseUser = "softphone", .DatabasePassword = "softphone",
+            .NetworkAddress = "tmp\softphone-test-share"}
+    End Function
+
+    ''' <summary>Writes a profile and the pointer to it, as Save settings does.</summary>
+    Public Sub WriteProfile(settings As SoftPhoneSettings)
+        Dim path = IO.Path.Combine(BaseDir, $"settings_{settings.SipUsername}.json")
+        File.WriteAllText(path, New JavaScriptSerializer().Serialize(settings))
+        File.WriteAllText(IO.Path.Combine(BaseDir, "settings_last.txt"), path)
+    End Sub
+
+    ''' <summary>Opens Form1 on this thread with the given profile loaded at start.</summary>
+    Public Function OpenMainWindow(settings As SoftPhoneSettings) As Form1
+        WriteProfile(settings)
+        Dim form As New Form1()
+        form.Show()
+        StartModalWatcher()
+        Pump(Function() form.IsHandleCreated, 5000)
+        Return form
+    End Function
+
+    ''' <summary>Processes window messages until the condition holds; False on timeout.</summary>
+    Public Function Pump(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
+        Dim clock = Stopwatch.StartNew()
+        Do
+            Application.DoEvents()
+            If condition() Then Return True
+            Threading.Thread.Sleep(20)
+        Loop While clock.ElapsedMilliseconds < timeoutMs
+        Return condition()
+    End Function
+
+    Public Sub PumpFor(milliseconds As Integer)
+        Pump(Function() False, milliseconds)
+    End Sub
+
+    Public Function Field(Of T)(target As Object, name As String) As T
+        Return CType(target.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(target), T)
+    End Function
+
+    Public Sub Click(form As Form, buttonName As String)
+        Field(Of Button)(form, buttonName).PerformClick()
+    End Sub
+
+    ''' <summary>
+    ''' Closes each message box the program opens (keeping its text in Messages) and fills each
+    ''' input box with InputBoxAnswer, from a timer that also ticks inside their modal loops.
+    ''' </summary>
+    Public Sub StartModalWatcher()
+        If _watcher IsNot Nothing Then Return
+        _watcher = New Timer With {.Interval = 100}
+        AddHandler _watcher.Tick,
+            Sub()
+                For Each open In Application.OpenForms.Cast(Of Form)().ToList()
+                    Dim typeName = open.GetType().Name
+                    If typeName.Contains("MessageBox") Then
+                        Messages.Add(String.Join(" ", AllControls(open).Select(Function(c) c.Text)))
+                        open.Close()
+                    ElseIf typeName.Contains("InputBox") OrElse typeName.Contains("VBInputBox") Then
+                        Dim box = AllControls(open).OfType(Of TextBox)().First()
+                        box.Text = InputBoxAnswer
+                        open.AcceptButton.PerformClick()
+                    End If
+                Next
+            End Sub
+        _watcher.Start()
+    End Sub
+
+    Public Function AllControls(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
+    Public Function LogText() As String
+        Dim folder = IO.Path.Combine(BaseDir, "Logs")
+        If Not Directory.Exists(folder) Then Return String.Empty
+        Return String.Join(Environment.NewLine, Directory.GetFiles(folder).Select(Function(f) File.ReadAllText(f)))
+    End Function
+End Module
