@@ -1,0 +1,203 @@
+Imports System.IO
+Imports System.Reflection
+
+''' <summary>Jobs of the main window that need no far end: settings, profiles, panels, history, extensions.</summary>
+Public Class MainWindowTests
+    Private Function Text(form As Form, name As String) As TextBox
+        Return Field(Of TextBox)(form, name)
+    End Function
+
+    Private Function Registered(form As Form) As Boolean
+        Return Pump(Function() Field(Of Label)(form, "lblConnectionStatus").Text.Contains("ثبت‌نام موفق"), 8000)
+    End Function
+
+    Private Function Saved(user As String) As SoftPhoneSettings
+        Return New Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of SoftPhoneSettings)(File.ReadAllText(Path.Combine(BaseDir, $"settings_{user}.json")))
+    End Function
+
+    Private Sub Invoke(form As Form, handlerName As String)
+        form.GetType().GetMethod(handlerName, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {form, EventArgs.Empty})
+    End Sub
+
+    ''' <summary>Jobs 2, 23 and 27: the settings panel, its password, Save's checks and the boxes that save at once.</summary>
+    <Fact>
+    Public Sub SaveSettingsChecksTheFieldsAndOptionsSaveAtOnce()
+        File.Delete(Path.Combine(BaseDir, "settings_7202.json"))
+        Dim form = OpenMainWindow(NewSettings("7201", 5172))
+        Try
+            Dim toggle = Field(Of ToolStripButton)(form, "btnToggleSettings")
+            Dim panel = Field(Of Panel)(form, "panelSettings")
+            Assert.False(panel.Visible)
+            toggle.PerformClick()
+            Assert.True(panel.Visible)
+            Assert.Equal("بستن تنظیمات", toggle.Text)
+
+            Dim auto314 = Field(Of CheckBox)(form, "chAuto314")
+            Assert.False(auto314.Visible)
+            Text(form, "txtPassSetting").Text = "<SETTINGS_PASSWORD>"
+            Assert.True(auto314.Visible AndAlso Field(Of Button)(form, "btnDownloadRecording").Enabled)
+
+            Messages.Clear()
+            Text(form, "txtSipServer").Text = ""
+            Click(form, "btnSaveSettings")
+            Assert.Contains("SIP settings are required.", Messages.Last())
+            Text(form, "txtSipServer").Text = "127.0.0.1"
+            Text(form, "txtSipUser").Text = "7202"
+            Text(form, "txtSipLocalPort").Text = "70000"
+            Click(form, "btnSaveSettings")
+            Assert.Contains("Invalid local SIP port.", Messages.Last())
+            Assert.False(File.Exists(Path.Combine(BaseDir, "settings_7202.json")))
+            Text(form, "txtSipLocalPort").Text = "5173"
+            Click(form, "btnSaveSettings")
+            Assert.Contains("Settings saved.", Messages.Last())
+            Assert.Equal(5173, Saved("7202").SipLocalPort)
+            Assert.EndsWith("settings_7202.json", File.ReadAllText(Path.Combine(BaseDir, "settings_last.txt")))
+            Assert.True(Registered(form))
+
+            auto314.Checked = True
+            Field(Of RadioButton)(form, "rdTCP").Checked = True
+            Text(form, "txtIncomingRingTone").Text = "/tmp/ring.wav"
+            Invoke(form, "txtIncomingRingTone_Leave")
+            Dim profile = Saved("7202")
+            Assert.True(profile.Auto314Enabled)
+            Assert.Equal("TCP", profile.SipTransportProtocol)
+            Assert.Equal("/tmp/ring.wav", profile.IncomingRingTonePath)
+
+            toggle.PerformClick()
+            Assert.False(panel.Visible)
+        Finally
+            form.Close()
+        End Try
+    End Sub
+
+    ''' <summary>Job 3: the Profiles menu lists the saved profiles and loading one re-initializes the phone.</summary>
+    <Fact>
+    Public Sub ProfilesMenuLoadsAnotherProfile()
+        WriteProfile(NewSettings("7302", 5183))
+        Dim form = OpenMainWindow(NewSettings("7301", 5182))
+        Try
+            Dim menu = Field(Of ToolStripMenuItem)(form, "profilesToolStripMenuItem")
+            menu.ShowDropDown()
+            Dim item = menu.DropDownItems.Cast(Of ToolStripItem)().Single(Function(i) i.Text = "settings_7302")
+            item.PerformClick()
+            Assert.Equal("7302", Text(form, "txtSipUser").Text)
+            Assert.EndsWith("settings_7302.json", File.ReadAllText(Path.Combine(BaseDir, "settings_last.txt")))
+            Assert.True(Registered(form))
+        Finally
+            form.Close()
+        End Try
+    End Sub
+
+    ''' <summary>Job 11: Disable drops the registration, Enable registers again.</summary>
+    <Fact>
+    Public Sub DisableAndEnableThePhone()
+        Dim form = OpenMainWindow(NewSettings("7401", 5192))
+        Try
+            Assert.True(Registered(form))
+            Click(form, "btnDisable")
+            Assert.Equal("Enable", Field(Of Button)(form, "btnDisable").Text)
+            Assert.Contains("Disabled", Field(Of Label)(form, "lblConnectionStatus").Text)
+            Click(form, "btnDisable")
+            Assert.Equal("Disable", Field(Of Button)(form, "btnDisable").Text)
+            Assert.True(Registered(form))
+        Finally
+            form.Close()
+        End Try
+    End Sub
+
+    ''' <summary>Jobs 14 and 15: the history grid's filters, and Download recording handing the file to Explorer.</summary>
+    <Fact>
+    Public Sub HistoryFiltersAndDownloadRecording()
+        Dim settings = NewSettings("7501", 5202)
+        Dim logger As New DatabaseLogger(settings)
+        logger.EnsureSchema()
+        Sql("DELETE FROM dbo.CallLogs WHERE ExtensionNumber IN ('7501', '7502')")
+        Dim recording = Path.Combine(BaseDir, "call_7501.wav")
+        File.WriteAllText(recording, "RIFF")
+        logger.LogCall(New CallRecord With {.PhoneNumber = "09127501001", .Direction = "Outgoing", .ExtensionNumber = "7501",
+                       .StartTime = DateTime.Now.AddMinutes(-1), .EndTime = DateTime.Now, .DurationSeconds = 60, .RecordingPath = recording})
+        logger.LogCall(New CallRecord With {.PhoneNumber = "09357501002", .Direction = "Incoming", .ExtensionNumber = "7502",
+                       .StartTime = DateTime.Now, .EndTime = DateTime.Now, .DurationSeconds = 0})
+
+        Dim form = OpenMainWindow(settings)
+        Try
+            Dim grid = Field(Of DataGridView)(form, "dgvCallLog")
+            Text(form, "txtFilterNumber").Text = "912750100"
+            Click(form, "btnRefreshLogs")
+            Assert.Equal(1, grid.Rows.Count)
+            Text(form, "txtFilterNumber").Text = ""
+            Text(form, "txtFilterExtension").Text = "7502"
+            Click(form, "btnRefreshLogs")
+            Assert.Equal({"09357501002"}, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CType(r.DataBoundItem, CallRecord).PhoneNumber))
+
+            Toggle(form)
+            Text(form, "txtPassSetting").Text = "<SETTINGS_PASSWORD>"
+            Messages.Clear()
+            Click(form, "btnDownloadRecording")
+            Assert.Contains("هیچ ضبطی مشخص نشده", Messages.Last())
+
+            Text(form, "txtFilterExtension").Text = "7501"
+            Click(form, "btnRefreshLogs")
+            grid.CurrentCell = grid.Rows(0).Cells(0)
+            Dim explorerLog = Path.Combine(BaseDir, "explorer.log")
+            File.Delete(explorerLog)
+            Environment.SetEnvironmentVariable("SOFTPHONE_EXPLORER_LOG", explorerLog)
+            Environment.CurrentDirectory = BaseDir
+            Click(form, "btnDownloadRecording")
+            Assert.True(Pump(Function() File.Exists(explorerLog), 10000))
+            Assert.Equal(recording, File.ReadAllText(explorerLog).Trim())
+        Finally
+            form.Close()
+        End Try
+    End Sub
+
+    Private Sub Toggle(form As Form)
+        Field(Of ToolStripButton)(form, "btnToggleSettings").PerformClick()
+    End Sub
+
+    ''' <summary>Job 16: Manage edits the list; entries with an extension become buttons, also after a restart.</summary>
+    <Fact>
+    Public Sub ManageExtensionsMakesButtons()
+        Dim form = OpenMainWindow(NewSettings("7601", 5212))
+        Try
+            DialogHandler = Sub(dialog)
+                                Dim grid = Field(Of DataGridView)(dialog, "dgvExtensions")
+                                grid.Rows.Clear()
+                                grid.Rows.Add("Sales", "7611")
+                                grid.Rows.Add("Support", "7612")
+                                grid.Rows.Add("Nobody", "")
+                                Field(Of Button)(dialog, "btnSave").PerformClick()
+                            End Sub
+            Field(Of Button)(form, "_btnManageExtensions").PerformClick()
+            Dim flow = Field(Of FlowLayoutPanel)(form, "_extensionsFlow")
+            Assert.Equal({"7611", "7612"}, flow.Controls.Cast(Of Control)().Select(Function(b) CStr(b.Tag)))
+            Assert.Equal(3, LocalExtensionStore.Load().Count)
+        Finally
+            form.Close()
+        End Try
+        Dim restarted = OpenMainWindow(NewSettings("7601", 5213))
+        Try
+            Assert.Equal(2, Field(Of FlowLayoutPanel)(restarted, "_extensionsFlow").Controls.Count)
+        Finally
+            restarted.Close()
+        End Try
+    End Sub
+
+    ''' <summary>Job 18 opens the level-support form; job 24's hot key message brings the window back.</summary>
+    <Fact>
+    Public Sub SecondLevelSupportButtonAndHotKey()
+        Dim form = OpenMainWindow(NewSettings("7701", 5222))
+        Try
+            Click(form, "btnLevelSupportApi")
+            Dim opened = Application.OpenForms.OfType(Of frmlevelsupport)().Single()
+            opened.Close()
+
+            form.WindowState = FormWindowState.Minimized
+            Dim hotKey = Message.Create(form.Handle, &H312, New IntPtr(1001), IntPtr.Zero)
+            form.GetType().GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {hotKey})
+            Assert.Equal(FormWindowState.Normal, form.WindowState)
+        Finally
+            form.Close()
+        End Try
+    End Sub
+End Class
