@@ -188,8 +188,9 @@ Public Class MainWindowTests
     Public Sub SecondLevelSupportButtonAndHotKey()
         Dim form = OpenMainWindow(NewSettings("7701", 5222))
         Try
+            Dim before = Application.OpenForms.OfType(Of frmlevelsupport)().ToList()
             Click(form, "btnLevelSupportApi")
-            Dim opened = Application.OpenForms.OfType(Of frmlevelsupport)().Single()
+            Dim opened = Application.OpenForms.OfType(Of frmlevelsupport)().Except(before).Single()
             opened.Close()
 
             form.WindowState = FormWindowState.Minimized

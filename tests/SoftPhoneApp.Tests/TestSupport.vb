@@ -87,7 +87,7 @@ Public Module Ui
                     Dim typeName = open.GetType().Name
                     If typeName.Contains("MessageBox") Then
                         Messages.Add(MessageText(open))
-                        Dim yes = AllControls(open).OfType(Of Button)().FirstOrDefault(Function(b) b.DialogResult = DialogResult.Yes)
+                        Dim yes = AllControls(open).OfType(Of Button)().FirstOrDefault(Function(b) b.DialogResult = DialogResult.Yes OrElse b.Text.Replace("&", "") = "Yes")
                         If yes IsNot Nothing Then yes.PerformClick() Else open.Close()
                     ElseIf typeName.Contains("InputBox") Then
                         AllControls(open).OfType(Of TextBox)().First().Text = InputBoxAnswer
