@@ -771,6 +771,10 @@ Public Class Form1
     Private Sub Form1_KeyPress(sender As Object, e As KeyPressEventArgs)
         If txtPassSetting.Focused = True Or
             txtSipUser.Focused = True Or
+            txtSipServer.Focused = True Or
+            txtSipPassword.Focused = True Or
+            txtDatabaseServer.Focused = True Or
+            txtDatabasePassword.Focused = True Or
             txtFilterExtension.Focused = True Or
             txtFilterNumber.Focused = True Or
             txtNetwork.Focused = True Or
