@@ -278,8 +278,8 @@ Public Class CallManager
         _isEnabled = True
         Try
             _logger.EnsureSchema()
-            SetupSipTransport()
             RaiseEvent RegistrationStateChanged(Me, $"درحال اتصال به {_settings.SipServerIp}")
+            SetupSipTransport()
             RaiseEvent PhoneStatusChanged(Me, $"تلفن آماده ({_settings.SipUsername})")
             RaiseEvent CallStatusChanged(Me, "در انتظار تماس")
         Catch ex As Exception

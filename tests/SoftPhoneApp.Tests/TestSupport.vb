@@ -19,6 +19,7 @@ Public Module Ui
     Public Property DialogHandler As Action(Of Form)
     Private _watcher As Timer
     Private _watcherThread As Threading.Thread
+    Private _schemaReady As Boolean
 
     Public Function NewSettings(user As String, localPort As Integer) As SoftPhoneSettings
         Return New SoftPhoneSettings With {
@@ -36,6 +37,7 @@ Public Module Ui
 
     ''' <summary>Opens Form1 on this thread with the given profile loaded at start.</summary>
     Public Function OpenMainWindow(settings As SoftPhoneSettings) As Form1
+        UseNullSoundDevice()
         WriteProfile(settings)
         StartModalWatcher()
         Dim form As New Form1()
@@ -43,6 +45,18 @@ Public Module Ui
         Pump(Function() form.IsHandleCreated, 5000)
         Return form
     End Function
+
+    ''' <summary>
+    ''' This host has no sound card. Mono plays SystemSounds and SoundPlayer through ALSA, whose default
+    ''' device then fails slowly while holding a thread-pool thread (about 0.4 s a sound), and the
+    ''' window plays one on every ringing status: the pool starves and SIP messages wait seconds. ALSA's
+    ''' null device takes the sounds at once, as a machine with a sound card does.
+    ''' </summary>
+    Private Sub UseNullSoundDevice()
+        Dim conf = Path.Combine(Path.GetTempPath(), "softphone-alsa-null.conf")
+        File.WriteAllText(conf, "pcm.!default { type null }" & vbLf)
+        Environment.SetEnvironmentVariable("ALSA_CONFIG_PATH", conf)
+    End Sub
 
     ''' <summary>Processes window messages until the condition holds; False on timeout.</summary>
     Public Function Pump(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
@@ -115,6 +129,10 @@ Public Module Ui
 
     ''' <summary>Runs SQL on the test database through the program's SQL client.</summary>
     Public Function Sql(statement As String) As DataTable
+        If Not _schemaReady Then
+            Call New DatabaseLogger(NewSettings("x", 1)).EnsureSchema()
+            _schemaReady = True
+        End If
         Using conn As New Microsoft.Data.SqlClient.SqlConnection(NewSettings("x", 1).GetSqlConnectionString())
             conn.Open()
             Using cmd As New Microsoft.Data.SqlClient.SqlCommand(statement, conn)
