@@ -264,7 +264,7 @@ Namespace SIPSorcery.Media
             Array.Copy(buf, offset, payload, 0, length)
             If pt = _dtmfPT OrElse pt = DtmfPayloadType Then
                 ' One event per timestamp: its first packet raises it, the repeats and end packets do not.
-                If length < 4 Then Return
+                If length < 4 OrElse OnDtmf Is Nothing Then Return   ' not yet heard: a later packet of the event raises it
                 SyncLock _lock
                     If timestamp = _lastDtmfTimestamp Then Return
                     _lastDtmfTimestamp = timestamp

@@ -19,10 +19,12 @@ Public NotInheritable Class SippPeer
     Public Sub New(scenario As String, user As String, port As Integer, Optional toUser As String = "",
                    Optional rtpPort As Integer = 0, Optional pauseMs As Integer = 0)
         _trace = Path.Combine(Path.GetTempPath(), $"sipp-{user}-{port}.log")
-        File.Delete(_trace)
+        For Each ext In {"", ".err", ".out"}
+            File.Delete(_trace & ext)
+        Next
         Dim args = $"127.0.0.1:5060 -sf {Path.Combine(BaseDir, "Scenarios", scenario & ".xml")} -s {user} -au {user} -ap secret " &
                    $"-i 127.0.0.1 -p {port} -mp {port + 2000} -key to '{toUser}' -key rtpport {If(rtpPort = 0, port + 1000, rtpPort)} " &
-                   $"-d {pauseMs} -m 1 -nostdin -timeout 30 -timeout_error -trace_msg -message_file {_trace}"
+                   $"-d {pauseMs} -m 1 -nostdin -timeout 30 -timeout_error -trace_msg -message_file {_trace} -trace_err -error_file {_trace}.err"
         ' Its screen goes to a file: reading it through pipes would hold thread-pool threads the phone needs.
         _process = Process.Start(New ProcessStartInfo("/bin/sh", $"-c ""exec sipp {args} >{_trace}.out 2>&1 </dev/null""") With {
             .UseShellExecute = False, .WorkingDirectory = Path.GetTempPath()})
@@ -43,7 +45,7 @@ Public NotInheritable Class SippPeer
     ''' <summary>What sipp printed (its last screen and errors), for failure messages.</summary>
     Public ReadOnly Property Errors As String
         Get
-            Return If(File.Exists(_trace & ".out"), File.ReadAllText(_trace & ".out"), "")
+            Return String.Concat({".err", ".out"}.Where(Function(ext) File.Exists(_trace & ext)).Select(Function(ext) File.ReadAllText(_trace & ext)))
         End Get
     End Property
 

@@ -103,7 +103,8 @@ Public Module Ui
                         Messages.Add(MessageText(open))
                         Dim yes = AllControls(open).OfType(Of Button)().FirstOrDefault(Function(b) b.DialogResult = DialogResult.Yes OrElse b.Text.Replace("&", "") = "Yes")
                         If yes IsNot Nothing Then yes.PerformClick() Else open.Close()
-                    ElseIf typeName.Contains("InputBox") Then
+                    ElseIf typeName.Contains("InputBox") OrElse (open.GetType() Is GetType(Form) AndAlso open.Modal AndAlso open.AcceptButton IsNot Nothing) Then
+                        ' Mono's InputBox is a plain modal Form with a text box and an accept button.
                         AllControls(open).OfType(Of TextBox)().First().Text = InputBoxAnswer
                         open.AcceptButton.PerformClick()
                     ElseIf open.Modal AndAlso DialogHandler IsNot Nothing Then
