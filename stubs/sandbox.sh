@@ -12,6 +12,15 @@ ns=${SOFTPHONE_NETNS:-softphone}
 export MONO_IOMAP=all MSBUILDDISABLENODEREUSE=1 DOTNET_CLI_TELEMETRY_OPTOUT=1
 export SOFTPHONE_DB_DIR=${SOFTPHONE_DB_DIR:-/tmp/softphone-mariadb-$ns} SOFTPHONE_RUN=${SOFTPHONE_RUN:-/tmp/softphone-run-$ns}
 
+# Without a sound card, ALSA's default device fails slowly on every sound the program plays (ring
+# statuses, ring tone) while holding a thread-pool thread, which delays SIP handling by seconds;
+# its null device takes the sounds at once, as a machine with a sound card does.
+if ! grep -q '[0-9]' /proc/asound/cards 2>/dev/null; then
+  mkdir -p "$SOFTPHONE_RUN"
+  echo 'pcm.!default { type null }' > "$SOFTPHONE_RUN/alsa-null.conf"
+  export ALSA_CONFIG_PATH="$SOFTPHONE_RUN/alsa-null.conf"
+fi
+
 ip netns list | grep -qw "^$ns" || ip netns add "$ns"
 inns() { ip netns exec "$ns" "$@"; }
 inns ip link set lo up

@@ -37,7 +37,6 @@ Public Module Ui
 
     ''' <summary>Opens Form1 on this thread with the given profile loaded at start.</summary>
     Public Function OpenMainWindow(settings As SoftPhoneSettings) As Form1
-        UseNullSoundDevice()
         WriteProfile(settings)
         StartModalWatcher()
         Dim form As New Form1()
@@ -45,18 +44,6 @@ Public Module Ui
         Pump(Function() form.IsHandleCreated, 5000)
         Return form
     End Function
-
-    ''' <summary>
-    ''' This host has no sound card. Mono plays SystemSounds and SoundPlayer through ALSA, whose default
-    ''' device then fails slowly while holding a thread-pool thread (about 0.4 s a sound), and the
-    ''' window plays one on every ringing status: the pool starves and SIP messages wait seconds. ALSA's
-    ''' null device takes the sounds at once, as a machine with a sound card does.
-    ''' </summary>
-    Private Sub UseNullSoundDevice()
-        Dim conf = Path.Combine(Path.GetTempPath(), "softphone-alsa-null.conf")
-        File.WriteAllText(conf, "pcm.!default { type null }" & vbLf)
-        Environment.SetEnvironmentVariable("ALSA_CONFIG_PATH", conf)
-    End Sub
 
     ''' <summary>Processes window messages until the condition holds; False on timeout.</summary>
     Public Function Pump(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
