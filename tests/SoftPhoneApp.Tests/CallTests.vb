@@ -1,4 +1,5 @@
 Imports System.IO
+Imports NAudio.Wave
 Imports System.Reflection
 
 ''' <summary>Jobs that need a far end: calls out and in, hang-up, transfers, pause, hold, DTMF, playback.</summary>
@@ -89,6 +90,7 @@ Public Class CallTests
     <Fact>
     Public Sub DialsOutHangsUpAndLogsTheRecordedCall()
         SippPeer.Register("8012", 5312)
+        Environment.SetEnvironmentVariable("SOFTPHONE_MIC_WAV", Tone(Path.Combine(BaseDir, "mic.wav")))
         Dim form = Phone("8011", 5311)
         Try
             Using peer As New SippPeer("uas", "8012", 5312)
@@ -105,8 +107,14 @@ Public Class CallTests
             Dim folder = $"\\tmp\softphone-test-share\recordCall\{DateTime.UtcNow:yyyy-MM-dd}\"
             Assert.StartsWith(folder & "call_8012_", logged.RecordingPath.Replace("/", "\"))
             Dim wav = File.ReadAllBytes($"/tmp/softphone-test-share/recordCall/{DateTime.UtcNow:yyyy-MM-dd}/{logged.RecordingPath.Substring(folder.Length)}")
-            Assert.Equal("RIFF", Text.Encoding.ASCII.GetString(wav, 0, 4))
-            Assert.True(wav.Length > 8000, $"{wav.Length} bytes")
+            ' The recording lasts as long as the call and holds the microphone's tone (the loopback is silent).
+            Using reader As New NAudio.Wave.WaveFileReader(New MemoryStream(wav))
+                Assert.InRange(reader.TotalTime.TotalSeconds, logged.DurationSeconds - 1, logged.DurationSeconds + 1.5)
+                Dim samples = New Single(reader.SampleCount - 1) {}
+                Dim provider = reader.ToSampleProvider()
+                provider.Read(samples, 0, samples.Length)
+                Assert.InRange(Math.Sqrt(samples.Skip(2400).Average(Function(x) x * x)), 0.1, 0.3)
+            End Using
 
             Using peer As New SippPeer("uas_bye", "8012", 5312, pauseMs:=300)
                 Dim box = Field(Of TextBox)(form, "txtDialNumber")
@@ -117,6 +125,7 @@ Public Class CallTests
             Assert.True(Pump(Function() History(form).Count = 2, 5000))
             Assert.True(Idle(form))
         Finally
+            Environment.SetEnvironmentVariable("SOFTPHONE_MIC_WAV", Nothing)
             form.Close()
         End Try
     End Sub

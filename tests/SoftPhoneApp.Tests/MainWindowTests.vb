@@ -130,6 +130,14 @@ Public Class MainWindowTests
             Click(form, "btnRefreshLogs")
             Assert.Equal({"09357501002"}, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CType(r.DataBoundItem, CallRecord).PhoneNumber))
 
+            ' Job 5: the Call column dials the logged number normalised with the leading 9.
+            SippPeer.Register("909357501002", 5250)
+            Using callee As New SippPeer("uas_bye", "909357501002", 5250, pauseMs:=300)
+                form.GetType().GetMethod("dgvCallLog_CellContentClick", BindingFlags.Instance Or BindingFlags.NonPublic).
+                    Invoke(form, {grid, New DataGridViewCellEventArgs(grid.Columns("CallButton").Index, 0)})
+                Assert.True(callee.Succeeded(8000), callee.Errors)
+            End Using
+
             Toggle(form)
             Text(form, "txtPassSetting").Text = "<SETTINGS_PASSWORD>"
             Messages.Clear()
@@ -138,7 +146,7 @@ Public Class MainWindowTests
 
             Text(form, "txtFilterExtension").Text = "7501"
             Click(form, "btnRefreshLogs")
-            grid.CurrentCell = grid.Rows(0).Cells(0)
+            grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CType(r.DataBoundItem, CallRecord).PhoneNumber = "09127501001").Cells(0)
             Dim explorerLog = Path.Combine(BaseDir, "explorer.log")
             File.Delete(explorerLog)
             Environment.SetEnvironmentVariable("SOFTPHONE_EXPLORER_LOG", explorerLog)
@@ -175,9 +183,17 @@ Public Class MainWindowTests
         Finally
             form.Close()
         End Try
+        SippPeer.Register("7611", 5251)
         Dim restarted = OpenMainWindow(NewSettings("7601", 5213))
         Try
-            Assert.Equal(2, Field(Of FlowLayoutPanel)(restarted, "_extensionsFlow").Controls.Count)
+            Dim buttons = Field(Of FlowLayoutPanel)(restarted, "_extensionsFlow").Controls
+            Assert.Equal(2, buttons.Count)
+            ' Job 5: while idle, an extension button dials its extension.
+            Assert.True(Pump(Function() Field(Of Label)(restarted, "lblConnectionStatus").Text.Contains("ثبت‌نام موفق"), 8000))
+            Using callee As New SippPeer("uas_bye", "7611", 5251, pauseMs:=300)
+                CType(buttons(0), Button).PerformClick()
+                Assert.True(callee.Succeeded(8000), callee.Errors)
+            End Using
         Finally
             restarted.Close()
         End Try

@@ -13,17 +13,6 @@ Public Class RoutingTests
         Return form
     End Function
 
-    ''' <summary>Writes a one-second 8 kHz tone.</summary>
-    Private Shared Function Tone(filePath As String) As String
-        Directory.CreateDirectory(Path.GetDirectoryName(filePath))
-        Using writer As New NAudio.Wave.WaveFileWriter(filePath, New NAudio.Wave.WaveFormat(8000, 16, 1))
-            For i = 0 To 7999
-                writer.WriteSample(CSng(0.3 * Math.Sin(2 * Math.PI * 440 * i / 8000)))
-            Next
-        End Using
-        Return filePath
-    End Function
-
     Private Shared Function Dials(src As String) As Integer
         Return CInt(Sql($"SELECT COUNT(*) FROM DialsNew WHERE src = '{src}' AND dst = '314'").Rows(0)(0))
     End Function

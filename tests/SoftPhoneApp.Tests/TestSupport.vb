@@ -133,6 +133,17 @@ Public Module Ui
         End Using
     End Function
 
+    ''' <summary>Writes a one-second 8 kHz tone.</summary>
+    Public Function Tone(filePath As String) As String
+        Directory.CreateDirectory(Path.GetDirectoryName(filePath))
+        Using writer As New NAudio.Wave.WaveFileWriter(filePath, New NAudio.Wave.WaveFormat(8000, 16, 1))
+            For i = 0 To 7999
+                writer.WriteSample(CSng(0.3 * Math.Sin(2 * Math.PI * 440 * i / 8000)))
+            Next
+        End Using
+        Return filePath
+    End Function
+
     Public Function LogText() As String
         Dim folder = IO.Path.Combine(BaseDir, "Logs")
         If Not Directory.Exists(folder) Then Return String.Empty
