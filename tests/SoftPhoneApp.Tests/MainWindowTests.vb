@@ -199,6 +199,21 @@ Public Class MainWindowTests
         End Try
     End Sub
 
+    ''' <summary>A profile without a database server: start-up and the history grid say so.</summary>
+    <Fact>
+    Public Sub IncompleteDatabaseSettingsAreReported()
+        Dim settings = NewSettings("7702", 5223)
+        settings.DatabaseServer = ""
+        Messages.Clear()
+        Dim form = OpenMainWindow(settings)
+        Try
+            Assert.Contains("تنظیمات پایگاه‌داده کامل نیست", Field(Of Label)(form, "lblCallStatus").Text)
+            Assert.Contains(Messages, Function(m) m.Contains("Load call history failed"))
+        Finally
+            form.Close()
+        End Try
+    End Sub
+
     ''' <summary>Job 18 opens the level-support form; job 24's hot key message brings the window back.</summary>
     <Fact>
     Public Sub SecondLevelSupportButtonAndHotKey()
