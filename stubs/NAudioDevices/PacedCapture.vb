@@ -1,72 +1,83 @@
 ' Part of the stand-ins for NAudio's capture devices (WaveInEvent, WasapiLoopbackCapture), which need
-' Windows: the capture thread they share. Each buffer is read from a wave provider (a WAV file or
-' silence) and handed out once the time it covers has passed, so DataAvailable comes at real-time pace.
+' Windows: what the two share. A run reads buffers on its own thread from a wave provider (a WAV file
+' or silence) and hands each out once the time it covers has passed, so DataAvailable comes at
+' real-time pace; RecordingStopped is raised on that thread once StopRecording has ended the run (it
+' carries the exception when the source or a handler failed).
 Imports System.Diagnostics
 Imports System.Threading
 
 Namespace NAudio.Wave
 
-    ''' <summary>One run of a capture, from StartRecording until the stop it is asked for.</summary>
-    Friend NotInheritable Class PacedCapture
-        Private ReadOnly _source As IWaveProvider
-        Private ReadOnly _ownedSource As IDisposable
-        Private ReadOnly _bufferBytes As Integer
-        Private ReadOnly _dataAvailable As Action(Of WaveInEventArgs)
-        Private ReadOnly _stopped As Action(Of StoppedEventArgs)
-        Private ReadOnly _stopSignal As New ManualResetEvent(False)
+    Public MustInherit Class PacedCaptureDevice
+        Implements IDisposable
 
-        ''' <param name="ownedSource">Disposed when the run ends (the file behind the source), or Nothing.</param>
-        Public Sub New(threadName As String, source As IWaveProvider, ownedSource As IDisposable, bufferMilliseconds As Integer,
-                       dataAvailable As Action(Of WaveInEventArgs), stopped As Action(Of StoppedEventArgs))
-            _source = source
-            _ownedSource = ownedSource
-            Dim format = source.WaveFormat
-            Dim blocks = CLng(format.AverageBytesPerSecond) * Math.Max(1, bufferMilliseconds) \ 1000 \ format.BlockAlign
-            _bufferBytes = CInt(Math.Max(1, blocks)) * format.BlockAlign
-            _dataAvailable = dataAvailable
-            _stopped = stopped
-            Dim thread As New Thread(AddressOf Run) With {.IsBackground = True, .Name = threadName}
-            thread.Start()
+        Private ReadOnly _lock As New Object()
+        Private _stopSignal As ManualResetEvent
+        Private _disposed As Boolean
+
+        Public Event DataAvailable As EventHandler(Of WaveInEventArgs)
+        Public Event RecordingStopped As EventHandler(Of StoppedEventArgs)
+
+        ''' <summary>The audio of a new run, and what to dispose when the run ends (or Nothing).</summary>
+        Protected MustOverride Function OpenSource(ByRef owned As IDisposable) As IWaveProvider
+        Protected MustOverride ReadOnly Property BufferSpanMilliseconds As Integer
+
+        ''' <summary>Starts a run; a second start while running is ignored.</summary>
+        Public Sub StartRecording()
+            SyncLock _lock
+                If _disposed Then Throw New ObjectDisposedException(Me.GetType().Name)
+                If _stopSignal IsNot Nothing AndAlso Not _stopSignal.WaitOne(0) Then Return
+                Dim owned As IDisposable = Nothing
+                Dim source = OpenSource(owned)
+                Dim stopSignal As New ManualResetEvent(False)
+                _stopSignal = stopSignal
+                Dim thread As New Thread(Sub() Run(source, owned, stopSignal)) With {.IsBackground = True, .Name = Me.GetType().Name}
+                thread.Start()
+            End SyncLock
         End Sub
 
-        Public ReadOnly Property StopRequested As Boolean
-            Get
-                Return _stopSignal.WaitOne(0)
-            End Get
-        End Property
-
-        ''' <summary>The thread delivers no more buffers and raises the stop event as it ends.</summary>
-        Public Sub RequestStop()
-            _stopSignal.Set()
+        ''' <summary>Asks the run to end; RecordingStopped follows from the capture thread.</summary>
+        Public Sub StopRecording()
+            SyncLock _lock
+                _stopSignal?.Set()
+            End SyncLock
         End Sub
 
-        Private Sub Run()
+        Public Sub Dispose() Implements IDisposable.Dispose
+            SyncLock _lock
+                _stopSignal?.Set()
+                _disposed = True
+            End SyncLock
+        End Sub
+
+        Private Sub Run(source As IWaveProvider, owned As IDisposable, stopSignal As ManualResetEvent)
             Dim failure As Exception = Nothing
             Try
-                Dim bytesPerSecond = _source.WaveFormat.AverageBytesPerSecond
+                Dim format = source.WaveFormat
+                Dim blocks = CLng(format.AverageBytesPerSecond) * Math.Max(1, BufferSpanMilliseconds) \ 1000 \ format.BlockAlign
+                Dim bufferBytes = CInt(Math.Max(1, blocks)) * format.BlockAlign
                 Dim clock = Stopwatch.StartNew()
                 Dim deliveredBytes As Long = 0
                 Do
                     ' A buffer holds the audio of the time it covers, so it is due once that time has passed.
-                    deliveredBytes += _bufferBytes
-                    Dim waitMs = deliveredBytes * 1000 \ bytesPerSecond - clock.ElapsedMilliseconds
-                    If _stopSignal.WaitOne(CInt(Math.Max(0, waitMs))) Then Exit Do
-                    Dim buffer(_bufferBytes - 1) As Byte
+                    deliveredBytes += bufferBytes
+                    Dim waitMs = deliveredBytes * 1000 \ format.AverageBytesPerSecond - clock.ElapsedMilliseconds
+                    If stopSignal.WaitOne(CInt(Math.Max(0, waitMs))) Then Exit Do
+                    Dim buffer(bufferBytes - 1) As Byte
                     Dim filled = 0
-                    While filled < _bufferBytes
-                        Dim read = _source.Read(buffer, filled, _bufferBytes - filled)
+                    While filled < bufferBytes
+                        Dim read = source.Read(buffer, filled, bufferBytes - filled)
                         If read <= 0 Then Exit While
                         filled += read
                     End While
-                    _dataAvailable(New WaveInEventArgs(buffer, filled))
+                    RaiseEvent DataAvailable(Me, New WaveInEventArgs(buffer, filled))
                 Loop
             Catch ex As Exception
-                ' A failing source or handler ends the capture, reported through the stop event.
                 failure = ex
             Finally
-                _ownedSource?.Dispose()
+                owned?.Dispose()
             End Try
-            _stopped(New StoppedEventArgs(failure))
+            RaiseEvent RecordingStopped(Me, New StoppedEventArgs(failure))
         End Sub
     End Class
 

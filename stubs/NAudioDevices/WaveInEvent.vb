@@ -4,55 +4,32 @@
 ' the variable is unset or empty. The file loops: after its end it starts again, like a person who
 ' keeps talking, and every StartRecording starts at its beginning. A named file that cannot be read
 ' makes StartRecording throw, as a missing device would. DataAvailable comes every BufferMilliseconds
-' at real-time pace on a capture thread; RecordingStopped is raised on that thread once StopRecording
-' has ended the run (it carries the exception when the file or a handler failed). DeviceNumber is kept
-' but there is only the one microphone.
+' at real-time pace (see PacedCaptureDevice). DeviceNumber is kept but there is only the one microphone.
 Imports NAudio.Wave.SampleProviders
 
 Namespace NAudio.Wave
 
     Public Class WaveInEvent
-        Implements IDisposable
+        Inherits PacedCaptureDevice
 
         Private Const MicrophoneFileVariable As String = "SOFTPHONE_MIC_WAV"
-
-        Private ReadOnly _lock As New Object()
-        Private _capture As PacedCapture
-        Private _disposed As Boolean
 
         Public Property DeviceNumber As Integer
         Public Property WaveFormat As WaveFormat = New WaveFormat(8000, 16, 1)
         Public Property BufferMilliseconds As Integer = 100
 
-        Public Event DataAvailable As EventHandler(Of WaveInEventArgs)
-        Public Event RecordingStopped As EventHandler(Of StoppedEventArgs)
+        Protected Overrides ReadOnly Property BufferSpanMilliseconds As Integer
+            Get
+                Return BufferMilliseconds
+            End Get
+        End Property
 
-        ''' <summary>Starts a run; a second start while running is ignored.</summary>
-        Public Sub StartRecording()
-            SyncLock _lock
-                If _disposed Then Throw New ObjectDisposedException(NameOf(WaveInEvent))
-                If _capture IsNot Nothing AndAlso Not _capture.StopRequested Then Return
-                Dim file As AudioFileReader = Nothing
-                Dim source = OpenMicrophone(WaveFormat, file)
-                _capture = New PacedCapture("WaveInEvent", source, file, BufferMilliseconds,
-                                            Sub(e) RaiseEvent DataAvailable(Me, e),
-                                            Sub(e) RaiseEvent RecordingStopped(Me, e))
-            End SyncLock
-        End Sub
-
-        ''' <summary>Asks the run to end; RecordingStopped follows from the capture thread.</summary>
-        Public Sub StopRecording()
-            SyncLock _lock
-                _capture?.RequestStop()
-            End SyncLock
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            SyncLock _lock
-                _capture?.RequestStop()
-                _disposed = True
-            End SyncLock
-        End Sub
+        Protected Overrides Function OpenSource(ByRef owned As IDisposable) As IWaveProvider
+            Dim file As AudioFileReader = Nothing
+            Dim source = OpenMicrophone(WaveFormat, file)
+            owned = file
+            Return source
+        End Function
 
         ''' <summary>The microphone's audio in the format asked for; file is the opened WAV, if any.</summary>
         Private Shared Function OpenMicrophone(format As WaveFormat, ByRef file As AudioFileReader) As IWaveProvider
