@@ -30,8 +30,9 @@ inns bash "$here/pbx/start-kamailio.sh"
 case "${1:-start}" in
   start)
     dotnet build "$root/src/SoftPhoneApp.vbproj" -nologo -v q
+    # From its own folder: Mono starts the Explorer stand-in (explorer.exe) from the current folder.
     cd "$root/src/bin/Debug/net48"
-    exec ip netns exec "$ns" env PATH="$PWD:$PATH" mono SoftPhoneApp.exe ;;
+    exec ip netns exec "$ns" mono SoftPhoneApp.exe ;;
   test)
     dotnet build "$root/tests/SoftPhoneApp.Tests/SoftPhoneApp.Tests.vbproj" -nologo -v q
     exec ip netns exec "$ns" xvfb-run -a dotnet test "$root/tests/SoftPhoneApp.Tests/SoftPhoneApp.Tests.vbproj" --no-build \
