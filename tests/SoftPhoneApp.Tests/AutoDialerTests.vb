@@ -5,7 +5,6 @@ Public Class AutoDialerTests
     <Fact>
     Public Sub TargetGridFiltersAndNoTargets()
         Dim settings = NewSettings("7901", 5242)
-        Call New DatabaseLogger(settings).EnsureSchema()
         Sql("DELETE FROM dbo.AutoDialTargets WHERE UserName LIKE 'ad19%'")
         Sql("INSERT INTO dbo.AutoDialTargets (PhoneNumber, UserName, Faaliat, NoeFaaliat, DtmfValue) VALUES " &
             "('09121900001', 'ad19-a', 'sales', 'shop', '1'), ('09121900002', 'ad19-a', 'sales', 'shop', NULL), " &

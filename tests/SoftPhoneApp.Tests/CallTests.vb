@@ -8,10 +8,6 @@ Public Class CallTests
         Return Field(Of CallManager)(form, "_callManager")
     End Function
 
-    Private Shared Function Registered(form As Form) As Boolean
-        Return Pump(Function() Field(Of Label)(form, "lblConnectionStatus").Text.Contains("ثبت‌نام موفق"), 8000)
-    End Function
-
     Private Shared Function Connected(form As Form) As Boolean
         Return Pump(Function() Field(Of Label)(form, "lblPhoneStatus").Text = "Call connected", 8000)
     End Function

@@ -18,7 +18,6 @@ Public Class LevelSupportTests
     Public Sub ContactsAreSavedEditedMovedAndDeleted()
         Dim settings = NewSettings("7801", 0)
         ActiveSettings = settings
-        Call New DatabaseLogger(settings).EnsureSchema()
         Sql("DELETE FROM tblcodenarmafzar WHERE fldcodenarmafzar = 'LS17'")
         Sql("INSERT INTO tblcodenarmafzar (fldcodenarmafzar, fldTypeSupport) VALUES ('LS17', 'noghre')")
         Sql("DELETE FROM dbo.tblLevelSupport WHERE fldCodeMoshtari IN ('LS17', 'NOPE17')")

@@ -7,10 +7,6 @@ Public Class MainWindowTests
         Return Field(Of TextBox)(form, name)
     End Function
 
-    Private Function Registered(form As Form) As Boolean
-        Return Pump(Function() Field(Of Label)(form, "lblConnectionStatus").Text.Contains("ثبت‌نام موفق"), 8000)
-    End Function
-
     Private Function Saved(user As String) As SoftPhoneSettings
         Return New Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of SoftPhoneSettings)(File.ReadAllText(Path.Combine(BaseDir, $"settings_{user}.json")))
     End Function
@@ -110,7 +106,6 @@ Public Class MainWindowTests
     Public Sub HistoryFiltersAndDownloadRecording()
         Dim settings = NewSettings("7501", 5202)
         Dim logger As New DatabaseLogger(settings)
-        logger.EnsureSchema()
         Sql("DELETE FROM dbo.CallLogs WHERE ExtensionNumber IN ('7501', '7502')")
         Dim recording = Path.Combine(BaseDir, "call_7501.wav")
         File.WriteAllText(recording, "RIFF")
@@ -152,7 +147,7 @@ Public Class MainWindowTests
             Environment.SetEnvironmentVariable("SOFTPHONE_EXPLORER_LOG", explorerLog)
             Environment.CurrentDirectory = BaseDir
             Click(form, "btnDownloadRecording")
-            Assert.True(Pump(Function() File.Exists(explorerLog), 10000))
+            Assert.True(Pump(Function() File.Exists(explorerLog) AndAlso File.ReadAllText(explorerLog).EndsWith(vbLf), 10000))
             Assert.Equal(recording, File.ReadAllText(explorerLog).Trim())
         Finally
             form.Close()
@@ -189,7 +184,7 @@ Public Class MainWindowTests
             Dim buttons = Field(Of FlowLayoutPanel)(restarted, "_extensionsFlow").Controls
             Assert.Equal(2, buttons.Count)
             ' Job 5: while idle, an extension button dials its extension.
-            Assert.True(Pump(Function() Field(Of Label)(restarted, "lblConnectionStatus").Text.Contains("ثبت‌نام موفق"), 8000))
+            Assert.True(Registered(restarted))
             Using callee As New SippPeer("uas_bye", "7611", 5251, pauseMs:=300)
                 CType(buttons(0), Button).PerformClick()
                 Assert.True(callee.Succeeded(8000), callee.Errors)

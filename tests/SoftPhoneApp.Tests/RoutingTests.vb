@@ -8,8 +8,7 @@ Imports System.IO
 Public Class RoutingTests
     Private Shared Function Phone(user As String, port As Integer) As Form1
         Dim form = OpenMainWindow(NewSettings(user, port))
-        Dim status = Field(Of Label)(form, "lblConnectionStatus")
-        Assert.True(Pump(Function() status.Text.Contains("ثبت‌نام موفق"), 8000), status.Text)
+        Assert.True(Registered(form), Field(Of Label)(form, "lblConnectionStatus").Text)
         Return form
     End Function
 

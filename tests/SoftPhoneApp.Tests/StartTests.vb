@@ -11,7 +11,7 @@ Public Class StartTests
             ' No global hot keys on this host: the user32 stand-in refuses and the code logs it.
             Assert.Contains("Global hotkey CTRL+F1 registration failed.", LogText())
             ' The phone initialized from the profile and registered with the PBX.
-            Assert.True(Pump(Function() Field(Of Label)(form, "lblConnectionStatus").Text.Contains("ثبت‌نام موفق"), 8000))
+            Assert.True(Registered(form))
         Finally
             form.Close()
         End Try

@@ -45,6 +45,11 @@ Public Module Ui
         Return form
     End Function
 
+    ''' <summary>True once the connection label shows a successful registration.</summary>
+    Public Function Registered(form As Form) As Boolean
+        Return Pump(Function() Field(Of Label)(form, "lblConnectionStatus").Text.Contains("ثبت‌نام موفق"), 8000)
+    End Function
+
     ''' <summary>Processes window messages until the condition holds; False on timeout.</summary>
     Public Function Pump(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
         Dim clock = Stopwatch.StartNew()
