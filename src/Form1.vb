@@ -373,6 +373,8 @@ Public Class Form1
         _fileLogger = New FileLogger(_settings.LogDirectory)
         _incomingRingPlayer = New Media.SoundPlayer()
         _databaseLogger = New DatabaseLogger(_settings)
+        ' The previous phone hangs up, unregisters and frees its local port before the new one binds it.
+        _callManager?.SetEnabled(False)
         _callManager = New CallManager(_recordingManager, _databaseLogger)
         AddHandler _callManager.CallStatusChanged, AddressOf OnCallStatusChanged
         AddHandler _callManager.PhoneStatusChanged, AddressOf OnPhoneStatusChanged
@@ -775,6 +777,10 @@ Public Class Form1
             txtSipPassword.Focused = True Or
             txtDatabaseServer.Focused = True Or
             txtDatabasePassword.Focused = True Or
+            txtDatabaseName.Focused = True Or
+            txtDatabaseUser.Focused = True Or
+            txtIncomingRingTone.Focused = True Or
+            txtSoundOfSaf.Focused = True Or
             txtFilterExtension.Focused = True Or
             txtFilterNumber.Focused = True Or
             txtNetwork.Focused = True Or

@@ -43,10 +43,11 @@ Public Class MainWindowTests
             Click(form, "btnSaveSettings")
             Assert.Contains("Invalid local SIP port.", Messages.Last())
             Assert.False(File.Exists(Path.Combine(BaseDir, "settings_7202.json")))
-            Text(form, "txtSipLocalPort").Text = "5173"
+            ' The same local port as the running phone, as every profile made from the defaults has.
+            Text(form, "txtSipLocalPort").Text = "5172"
             Click(form, "btnSaveSettings")
             Assert.Contains("Settings saved.", Messages.Last())
-            Assert.Equal(5173, Saved("7202").SipLocalPort)
+            Assert.Equal(5172, Saved("7202").SipLocalPort)
             Assert.EndsWith("settings_7202.json", File.ReadAllText(Path.Combine(BaseDir, "settings_last.txt")))
             Assert.True(Registered(form))
 
@@ -66,10 +67,10 @@ Public Class MainWindowTests
         End Try
     End Sub
 
-    ''' <summary>Job 3: the Profiles menu lists the saved profiles and loading one re-initializes the phone.</summary>
+    ''' <summary>Job 3: the Profiles menu lists the saved profiles and loading one (same local port) re-initializes the phone.</summary>
     <Fact>
     Public Sub ProfilesMenuLoadsAnotherProfile()
-        WriteProfile(NewSettings("7302", 5183))
+        WriteProfile(NewSettings("7302", 5182))
         Dim form = OpenMainWindow(NewSettings("7301", 5182))
         Try
             Dim menu = Field(Of ToolStripMenuItem)(form, "profilesToolStripMenuItem")
@@ -84,7 +85,7 @@ Public Class MainWindowTests
         End Try
     End Sub
 
-    ''' <summary>Job 11: Disable drops the registration, Enable registers again.</summary>
+    ''' <summary>Job 11: Disable unregisters (the PBX answers a call to the user with 404), Enable registers again.</summary>
     <Fact>
     Public Sub DisableAndEnableThePhone()
         Dim form = OpenMainWindow(NewSettings("7401", 5192))
@@ -93,9 +94,17 @@ Public Class MainWindowTests
             Click(form, "btnDisable")
             Assert.Equal("Enable", Field(Of Button)(form, "btnDisable").Text)
             Assert.Contains("Disabled", Field(Of Label)(form, "lblConnectionStatus").Text)
+            Using caller As New SippPeer("uac_cancel", "09127401001", 5193, toUser:="7401")
+                Assert.True(caller.Succeeded(5000), caller.Errors)
+                Assert.Contains(caller.Received("SIP/2.0"), Function(m) m.StartsWith("SIP/2.0 404"))
+            End Using
             Click(form, "btnDisable")
             Assert.Equal("Disable", Field(Of Button)(form, "btnDisable").Text)
             Assert.True(Registered(form))
+            Using caller As New SippPeer("uac_cancel", "09127401001", 5193, toUser:="7401", pauseMs:=200)
+                Assert.True(caller.Succeeded(5000), caller.Errors)
+                Assert.Contains(caller.Received("SIP/2.0"), Function(m) m.StartsWith("SIP/2.0 487"))
+            End Using
         Finally
             form.Close()
         End Try
