@@ -49,13 +49,17 @@ Namespace SIPSorcery.SIP.App
             Forget(Task.Run(Function() RunAsync(token)))
         End Sub
 
-        ''' <summary>Stops re-registering; with unregister, sends Expires 0 and waits up to 2 s for its answer.</summary>
+        ''' <summary>
+        ''' Stops re-registering; with unregister, sends Expires 0 and waits up to 2 s for its answer.
+        ''' The unregister runs on the thread pool, so that answering the challenge does not wait for
+        ''' the caller's (UI) thread that is blocked here.
+        ''' </summary>
         Public Sub [Stop](unregister As Boolean)
             _cts?.Cancel()
             If unregister AndAlso _registered Then
                 _registered = False
                 Try
-                    SendRegisterAsync(0).Wait(UnregisterWaitMs)
+                    Task.Run(Function() SendRegisterAsync(0)).Wait(UnregisterWaitMs)
                 Catch
                 End Try
             End If
