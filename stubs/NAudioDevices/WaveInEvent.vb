@@ -1,10 +1,11 @@
 ' Stand-in for NAudio's WaveInEvent (NAudio.WinMM; the winmm.dll microphone needs Windows). The
 ' microphone gives the samples of the WAV file named by the environment variable SOFTPHONE_MIC_WAV,
-' converted to the WaveFormat asked for (channels, rate, 16/24-bit PCM or IEEE float), or silence when
-' the variable is unset or empty. The file loops: after its end it starts again, like a person who
-' keeps talking, and every StartRecording starts at its beginning. A named file that cannot be read
-' makes StartRecording throw, as a missing device would. DataAvailable comes every BufferMilliseconds
-' at real-time pace (see PacedCaptureDevice). DeviceNumber is kept but there is only the one microphone.
+' as 16-bit PCM mono at the rate of the WaveFormat asked for (the callers ask for 8 kHz 16-bit mono),
+' or silence when the variable is unset or empty. The file loops: after its end it starts again, like
+' a person who keeps talking, and every StartRecording starts at its beginning. A named file that
+' cannot be read makes StartRecording throw, as a missing device would. DataAvailable comes every
+' BufferMilliseconds at real-time pace (see PacedCaptureDevice). DeviceNumber is kept but there is
+' only the one microphone.
 Imports NAudio.Wave.SampleProviders
 
 Namespace NAudio.Wave
@@ -39,21 +40,15 @@ Namespace NAudio.Wave
             file = New AudioFileReader(path)
             Try
                 Dim samples As ISampleProvider = New LoopingSamples(file)
-                If samples.WaveFormat.Channels = 2 AndAlso format.Channels = 1 Then
+                If samples.WaveFormat.Channels = 2 Then
                     samples = New StereoToMonoSampleProvider(samples)
-                ElseIf samples.WaveFormat.Channels = 1 AndAlso format.Channels = 2 Then
-                    samples = New MonoToStereoSampleProvider(samples)
-                ElseIf samples.WaveFormat.Channels <> format.Channels Then
-                    Throw New NotSupportedException($"{path}: {samples.WaveFormat.Channels} channels cannot be captured as {format.Channels}.")
+                ElseIf samples.WaveFormat.Channels <> 1 Then
+                    Throw New NotSupportedException($"{path}: {samples.WaveFormat.Channels} channels cannot be captured as mono.")
                 End If
                 If samples.WaveFormat.SampleRate <> format.SampleRate Then
                     samples = New WdlResamplingSampleProvider(samples, format.SampleRate)
                 End If
-
-                If format.Encoding = WaveFormatEncoding.Pcm AndAlso format.BitsPerSample = 16 Then Return New SampleToWaveProvider16(samples)
-                If format.Encoding = WaveFormatEncoding.Pcm AndAlso format.BitsPerSample = 24 Then Return New SampleToWaveProvider24(samples)
-                If format.Encoding = WaveFormatEncoding.IeeeFloat AndAlso format.BitsPerSample = 32 Then Return New SampleToWaveProvider(samples)
-                Throw New NotSupportedException($"Capture format {format} is not supported.")
+                Return New SampleToWaveProvider16(samples)
             Catch
                 file.Dispose()
                 file = Nothing

@@ -4,7 +4,8 @@
 ' environment variable SOFTPHONE_SPEAKER_WAV, in the provider's format, or discarded when the variable
 ' is unset or empty. The file is created at the first Play (replacing an older one), kept across
 ' Stop/Play, and closed by Dispose; when another speaker in this process has the same file open, this
-' one writes <name>-2.wav (then -3, ...) beside it.
+' one writes <name>-2.wav (then -3, ...) beside it. The loopback stand-in (WasapiLoopbackCapture) hears
+' each chunk as it starts playing.
 Imports System.Diagnostics
 Imports System.IO
 Imports System.Threading
@@ -106,6 +107,7 @@ Namespace NAudio.Wave
                     writer.Write(buffer, 0, read)
                     writer.Flush()
                 End If
+                WasapiLoopbackCapture.Played(provider, format, buffer, read)
                 playedBytes += read
                 ' The next chunk is read once this one has played.
                 Dim waitMs = playedBytes * 1000 \ format.AverageBytesPerSecond - clock.ElapsedMilliseconds

@@ -49,6 +49,19 @@ Public Class CallTests
         Return Field(Of DataGridView)(form, "dgvCallLog").Rows.Cast(Of DataGridViewRow)().Select(Function(r) CType(r.DataBoundItem, CallRecord)).ToList()
     End Function
 
+    ''' <summary>The amplitude of one frequency in 8 kHz samples (Goertzel's algorithm).</summary>
+    Private Shared Function Amplitude(samples As Single(), frequency As Double) As Double
+        Dim coefficient = 2 * Math.Cos(2 * Math.PI * frequency / 8000)
+        Dim previous = 0.0
+        Dim beforePrevious = 0.0
+        For Each sample In samples
+            Dim current = sample + coefficient * previous - beforePrevious
+            beforePrevious = previous
+            previous = current
+        Next
+        Return 2 * Math.Sqrt(previous * previous + beforePrevious * beforePrevious - coefficient * previous * beforePrevious) / samples.Length
+    End Function
+
     ''' <summary>Opens the window as extension user (its calls only in the history grid) and waits for the registration.</summary>
     Private Shared Function Phone(user As String, port As Integer, Optional transport As String = "UDP") As Form1
         Sql($"DELETE FROM dbo.CallLogs WHERE ExtensionNumber = '{user}'")
@@ -103,13 +116,16 @@ Public Class CallTests
             Dim folder = $"\\tmp\softphone-test-share\recordCall\{DateTime.UtcNow:yyyy-MM-dd}\"
             Assert.StartsWith(folder & "call_8012_", logged.RecordingPath.Replace("/", "\"))
             Dim wav = File.ReadAllBytes($"/tmp/softphone-test-share/recordCall/{DateTime.UtcNow:yyyy-MM-dd}/{logged.RecordingPath.Substring(folder.Length)}")
-            ' The recording lasts as long as the call and holds the microphone's tone (the loopback is silent).
+            ' The recording lasts as long as the call and holds the microphone's 440 Hz tone and the
+            ' far end's 1 kHz tone (what the speaker played, through the loopback).
             Using reader As New NAudio.Wave.WaveFileReader(New MemoryStream(wav))
                 Assert.InRange(reader.TotalTime.TotalSeconds, logged.DurationSeconds - 1, logged.DurationSeconds + 1.5)
                 Dim samples = New Single(reader.SampleCount - 1) {}
                 Dim provider = reader.ToSampleProvider()
                 provider.Read(samples, 0, samples.Length)
-                Assert.InRange(Math.Sqrt(samples.Skip(2400).Average(Function(x) x * x)), 0.1, 0.3)
+                Dim talk = samples.Skip(2400).ToArray()
+                Assert.InRange(Amplitude(talk, 440), 0.2, 0.35)
+                Assert.InRange(Amplitude(talk, 1000), 0.1, 0.35)
             End Using
 
             Using peer As New SippPeer("uas_bye", "8012", 5312, pauseMs:=300)

@@ -12,6 +12,12 @@ Public NotInheritable Class SippPeer
     Private ReadOnly _process As Process
     Private ReadOnly _trace As String
 
+    ''' <summary>What the uas scenario streams as its voice, from sipp's folder: a 1 kHz tone, one second of raw mu-law.</summary>
+    Shared Sub New()
+        File.WriteAllBytes(Path.Combine(Path.GetTempPath(), "softphone-far-tone.ul"),
+                           Enumerable.Range(0, 8000).Select(Function(n) NAudio.Codecs.MuLawEncoder.LinearToMuLawSample(CShort(9000 * Math.Sin(2 * Math.PI * 1000 * n / 8000)))).ToArray())
+    End Sub
+
     ''' <summary>
     ''' Starts scenario as user (-s, also the digest user) on port. Keys: to (whom a caller calls),
     ''' rtpport (the RTP port its SDP names, default port+1000); pauseMs is the length of its pauses.
