@@ -21,7 +21,7 @@ if ! grep -q '[0-9]' /proc/asound/cards 2>/dev/null; then
   export ALSA_CONFIG_PATH="$SOFTPHONE_RUN/alsa-null.conf"
 fi
 
-ip netns list | grep -qw "^$ns" || ip netns add "$ns"
+[ -e "/run/netns/$ns" ] || ip netns add "$ns"
 inns() { ip netns exec "$ns" "$@"; }
 inns ip link set lo up
 inns bash "$here/db/start-mariadb.sh"
@@ -35,6 +35,9 @@ case "${1:-start}" in
     exec ip netns exec "$ns" mono SoftPhoneApp.exe ;;
   test)
     dotnet build "$root/tests/SoftPhoneApp.Tests/SoftPhoneApp.Tests.vbproj" -nologo -v q
+    # The tests' own ApplicationData (Mono's is XDG_CONFIG_HOME), so they never touch the user's files.
+    export XDG_CONFIG_HOME="$SOFTPHONE_RUN/config"
+    rm -rf "$XDG_CONFIG_HOME"
     exec ip netns exec "$ns" xvfb-run -a dotnet test "$root/tests/SoftPhoneApp.Tests/SoftPhoneApp.Tests.vbproj" --no-build \
       --logger "trx;LogFileName=results.trx" --results-directory "${SOFTPHONE_RESULTS:-$SOFTPHONE_RUN/results}" ;;
   *)

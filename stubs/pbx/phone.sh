@@ -10,12 +10,12 @@ set -euo pipefail
 ext=$1 port=$2 cons=$3 tone=${4:-}
 dir=${SOFTPHONE_RUN:-/tmp/softphone-run}/phone-$ext
 mkdir -p "$dir/snd"
-if [ -z "$tone" ]; then tone="$dir/tone.wav"; sox -n -r 8000 -c 1 -b 16 "$tone" synth 30 sine 440 vol 0.3; fi
+if [ -z "$tone" ]; then tone="$dir/tone.wav"; sox -n -r 8000 -c 1 -b 16 "$tone" synth 600 sine 440 vol 0.3; fi
 cat > "$dir/config" <<CONFIG
 sip_listen 127.0.0.1:$port
 net_interface 127.0.0.1
-audio_player alsa,null
-audio_alert alsa,null
+audio_player alsa,default
+audio_alert alsa,default
 audio_source aufile,$tone
 ausrc_srate 8000
 auplay_srate 8000

@@ -148,10 +148,4 @@ Public Module Ui
         End Using
         Return filePath
     End Function
-
-    Public Function LogText() As String
-        Dim folder = IO.Path.Combine(BaseDir, "Logs")
-        If Not Directory.Exists(folder) Then Return String.Empty
-        Return String.Join(Environment.NewLine, Directory.GetFiles(folder).Select(Function(f) File.ReadAllText(f)))
-    End Function
 End Module
