@@ -30,6 +30,7 @@ Public Class Form1
     Private _fileLogger As FileLogger
     Private _ringbackTimer As Timer
     Private _incomingRingPlayer As Media.SoundPlayer
+    Private _incomingRingPlaying As Boolean
     Private _extensionsGroup As GroupBox
     Private _extensionsFlow As FlowLayoutPanel
     Private _btnManageExtensions As Button
@@ -1085,9 +1086,13 @@ Public Class Form1
 
     ''' <summary>
     ''' The path comes from the text box rather than _settings, so an edited path applies before the
-    ''' box loses focus. PlayLooping repeats until StopIncomingRing.
+    ''' box loses focus. PlayLooping repeats until StopIncomingRing; the call's later ringing statuses
+    ''' leave it playing rather than start another loop.
     ''' </summary>
     Private Sub StartIncomingRing()
+        If _incomingRingPlaying Then
+            Exit Sub
+        End If
         Dim path = txtIncomingRingTone.Text.Trim()
         If String.IsNullOrWhiteSpace(path) Then
             Exit Sub
@@ -1099,12 +1104,14 @@ Public Class Form1
             _incomingRingPlayer.SoundLocation = path
             _incomingRingPlayer.Load()
             _incomingRingPlayer.PlayLooping()
+            _incomingRingPlaying = True
         Catch ex As Exception
             LogInfo($"Incoming ring play failed: {ex.Message}")
         End Try
     End Sub
 
     Private Sub StopIncomingRing()
+        _incomingRingPlaying = False
         Try
             _incomingRingPlayer?.Stop()
         Catch

@@ -143,12 +143,14 @@ Public Class CallTests
     End Sub
 
     ''' <summary>
-    ''' Job 6: an incoming call shows the caller's number, Enter answers it and the caller's BYE
-    ''' ends and logs it; a caller who cancels while it rings ends the ringing, and nothing is logged.
+    ''' Job 6: an incoming call starts the ring tone once however often its status repeats, shows the
+    ''' caller's number, Enter answers it and the caller's BYE ends and logs it; a caller who cancels
+    ''' while it rings ends the ringing, and nothing is logged.
     ''' </summary>
     <Fact>
     Public Sub IncomingCallIsAnsweredByEnterAndEndedByTheCaller()
         Dim form = Phone("8021", 5321)
+        Field(Of TextBox)(form, "txtIncomingRingTone").Text = Tone(Path.Combine(BaseDir, "ring.wav"))
         Try
             Using caller As New SippPeer("uac_bye", "09128022001", 5322, toUser:="8021", pauseMs:=500)
                 Assert.True(Ringing(form))
