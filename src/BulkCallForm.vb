@@ -44,13 +44,15 @@ Public Class BulkCallForm
         Me.New()
         _callManager = callManager
         _databaseLogger = databaseLogger
-        _settings = settings
         _saveSettings = saveSettings
 
-        txtAudioFile.Text = _settings?.AutoDialMessagePath
-        txtFilterActivity.Text = _settings?.AutoDialActivityFilter
-        txtFilterFaaliat.Text = _settings?.AutoDialNoeFaaliatFilter
-        txtFilterUser.Text = _settings?.AutoDialUserFilter
+        ' The boxes are filled before _settings is set, so the TextChanged each one raises saves
+        ' nothing and cannot overwrite the stored filters still to be read with empty boxes.
+        txtAudioFile.Text = settings?.AutoDialMessagePath
+        txtFilterActivity.Text = settings?.AutoDialActivityFilter
+        txtFilterFaaliat.Text = settings?.AutoDialNoeFaaliatFilter
+        txtFilterUser.Text = settings?.AutoDialUserFilter
+        _settings = settings
 
         If _callManager IsNot Nothing Then
             AddHandler _callManager.CallStatusChanged, AddressOf CallManager_CallStatusChanged
@@ -378,7 +380,10 @@ Public Class BulkCallForm
                 }
             }
         Else
-            Dim targetsCollection = _databaseLogger.GetAutoDialTargetsPending(_settings.AutoDialUserFilter, _settings.AutoDialActivityFilter, _settings.AutoDialNoeFaaliatFilter)
+            ' Each pending target is the grid's own object where the grid shows it, so the digits
+            ' stored on it appear when the grid is refreshed.
+            Dim targetsCollection = _databaseLogger.GetAutoDialTargetsPending(_settings.AutoDialUserFilter, _settings.AutoDialActivityFilter, _settings.AutoDialNoeFaaliatFilter).
+                Select(Function(t) If(_targets?.FirstOrDefault(Function(g) g.Id = t.Id), t))
             ' With "show ones" on, only targets whose stored value is "1" are redialled.
             pendingTargets = If(_showOnesOnly, targetsCollection.Where(Function(t) t.DtmfValue = "1").ToList(), targetsCollection.ToList())
         End If
@@ -394,7 +399,8 @@ Public Class BulkCallForm
         End If
 
         Dim queue As New ConcurrentQueue(Of AutoDialTarget)(pendingTargets)
-        _workerManagers = New List(Of CallManager)()
+        Dim runWorkers As New List(Of CallManager)()
+        _workerManagers = runWorkers
         Dim workerTasks As New List(Of Task)()
 
         For i = 0 To parallelism - 1
@@ -409,6 +415,10 @@ Public Class BulkCallForm
 
         Await Task.WhenAll(workerTasks)
 
+        ' After Stop and a new Start, the workers, flag and buttons belong to the newer run.
+        If _workerManagers IsNot runWorkers Then
+            Return
+        End If
         CleanupWorkers()
         _isRunning = False
         btnStart.Enabled = True
@@ -425,8 +435,9 @@ Public Class BulkCallForm
         End If
 
         ' The running flag is checked only between targets, so a call already in progress runs to
-        ' its own end.
-        While _isRunning
+        ' its own end. A worker that Stop disabled takes no more targets, even once a new run has
+        ' set the flag again.
+        While _isRunning AndAlso manager.IsEnabled
             Dim target As AutoDialTarget = Nothing
             If Not queue.TryDequeue(target) Then
                 Exit While
@@ -516,7 +527,10 @@ Public Class BulkCallForm
         manager.Hangup()
         ClearStates(manager)
         ' This runs on a thread-pool task, so the grid refresh is marshalled to the UI thread to
-        ' show the updated DtmfValue.
+        ' show the updated DtmfValue. A form closed meanwhile has no window to post to.
+        If Me.IsDisposed OrElse Not Me.IsHandleCreated Then
+            Return
+        End If
         dgvTargets.BeginInvoke(Sub()
                                    dgvTargets.Refresh()
                                End Sub)

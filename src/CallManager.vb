@@ -379,7 +379,8 @@ Public Class CallManager
     End Sub
 
     ''' <summary>
-    ''' Does nothing when the state is unchanged. Disabling drops call state without logging it.
+    ''' Does nothing when the state is unchanged. Disabling drops call state without logging it and
+    ''' stops a running recording.
     ''' Re-enabling rebuilds the stack only after Initialize has supplied settings.
     ''' </summary>
     Public Sub SetEnabled(isEnabled As Boolean)
@@ -387,6 +388,7 @@ Public Class CallManager
         _isEnabled = isEnabled
         If Not _isEnabled Then
             ShutdownSipStack()
+            _recordingManager.StopRecording()
             _currentCall = Nothing
             _heldCall = Nothing
             _heldMediaSession = Nothing
@@ -515,10 +517,13 @@ Public Class CallManager
     End Function
 
     ''' <summary>
-    ''' Only one call may ring at a time, and none while a call is current or held.
+    ''' Only one call may ring at a time, and none while a call is current or held. A caller who
+    ''' finds the line busy gets 486 Busy Here.
     ''' </summary>
     Private Sub OnIncomingCall(userAgent As SIPUserAgent, sipRequest As SIPRequest)
         If _currentCall IsNot Nothing OrElse _pendingIncomingUas IsNot Nothing OrElse _heldCall IsNot Nothing Then
+            ' The busy reply is started but not awaited.
+            Dim busyTask = _sipTransport?.SendResponseAsync(SIPResponse.GetResponse(sipRequest, SIPResponseStatusCodesEnum.BusyHere, Nothing))
             RaiseEvent CallStatusChanged(Me, "Incoming call rejected: line busy.")
             Return
         End If
@@ -929,14 +934,19 @@ Public Class CallManager
     End Sub
 
     ''' <summary>
-    ''' Same routing as HandleCallFailed, but hung-up calls are logged and failed calls are not.
+    ''' Same routing as HandleCallFailed, but hung-up calls are logged and failed calls are not, and
+    ''' a hang-up on the secondary agent ends the held call when a swap put it there.
     ''' </summary>
     Private Sub HandleCallHungup(isSecondary As Boolean)
         RaiseEvent CallStatusChanged(Me, "Call hung up")
         StopAudioFilePlayback()
 
         If isSecondary Then
-            FinalizeCurrentCall("Call hung up", True)
+            If _heldUserAgent Is _secondaryUserAgent AndAlso _heldCall IsNot Nothing Then
+                FinalizeHeldCall("Call hung up", True)
+            Else
+                FinalizeCurrentCall("Call hung up", True)
+            End If
             Return
         End If
 
@@ -1348,8 +1358,8 @@ Public Class CallManager
     End Function
 
     ''' <summary>
-    ''' The call is logged and cleared before transferring, because DialAsync refuses to dial while
-    ''' _currentCall is set.
+    ''' The call is logged and cleared before transferring, and the blind transfer alone brings the
+    ''' caller to the extension. A refused transfer is reported.
     ''' </summary>
     Public Async Function TransferAsync(extensionNumber As String) As Task
         If Not _isEnabled Then
@@ -1373,9 +1383,10 @@ Public Class CallManager
 
             Dim targetUri = BuildSipUri($"sip:{extensionNumber}@{_settings.SipServerIp}")
 
-            GetActiveUserAgent()?.BlindTransfer(targetUri, TimeSpan.FromSeconds(30), CancellationToken.None, Nothing, Nothing, Nothing)
-
-            Await DialAsync(extensionNumber)
+            Dim transferred = Await GetActiveUserAgent().BlindTransfer(targetUri, TimeSpan.FromSeconds(30), CancellationToken.None, Nothing, Nothing, Nothing)
+            If Not transferred Then
+                RaiseEvent CallStatusChanged(Me, $"Transfer failed: {extensionNumber}")
+            End If
         Catch ex As Exception
             RaiseEvent CallStatusChanged(Me, $"خطا در انتقال: {ex.Message}")
         End Try
@@ -1415,7 +1426,12 @@ Public Class CallManager
 
             Dim targetUri = BuildSipUri($"sip:{extensionNumber}@{_settings.SipServerIp}")
 
-            GetActiveUserAgent()?.BlindTransfer(targetUri, TimeSpan.FromSeconds(30), CancellationToken.None, Nothing, Nothing, Nothing)
+            ' The transfer's outcome is awaited, so a refused transfer is reported, not 'Phone ready'.
+            Dim transferred = Await GetActiveUserAgent().BlindTransfer(targetUri, TimeSpan.FromSeconds(30), CancellationToken.None, Nothing, Nothing, Nothing)
+            If Not transferred Then
+                RaiseEvent CallStatusChanged(Me, $"Transfer failed: {extensionNumber}")
+                Return
+            End If
 
             RaiseEvent PhoneStatusChanged(Me, "Phone ready")
         Catch ex As Exception
@@ -1435,9 +1451,10 @@ Public Class CallManager
     End Function
 
     ''' <summary>
-    ''' Every NOTIFY gets 200 first. It is then acted on only while a call is ringing or current. A
-    ''' terminated subscription state, or a body mentioning termination or cancellation, ends the
-    ''' current call without logging it.
+    ''' Every NOTIFY gets 200 first. It is then acted on only while a call is ringing, and only when
+    ''' it carries that call's Call-ID; other dialogs' subscriptions, such as a transferred leg's,
+    ''' leave the calls alone. A terminated subscription state, or a body mentioning termination or
+    ''' cancellation, ends the ringing call without logging it.
     ''' </summary>
     Private Async Function HandleIncomingNotifyAsync(sipRequest As SIPRequest) As Task
         Try
@@ -1448,7 +1465,7 @@ Public Class CallManager
         Catch
         End Try
 
-        If _pendingIncomingUas Is Nothing AndAlso _currentCall Is Nothing Then
+        If _pendingIncomingRequest Is Nothing OrElse sipRequest?.Header?.CallId <> _pendingIncomingRequest.Header.CallId Then
             Return
         End If
 
@@ -1659,10 +1676,11 @@ Public Class CallManager
             Return
         End If
         Try
-            ' With a call on hold, the new dial goes out on the secondary agent. The held dialog
-            ' then stays on its own agent, and HandleCallFailed and HandleCallHungup can tell the
-            ' two legs apart.
-            Dim targetUserAgent = If(_heldCall IsNot Nothing, EnsureSecondaryUserAgent(), _userAgent)
+            ' With a call on hold, the new dial goes out on the agent that does not carry it: the
+            ' secondary one, or the primary one once a swap has left the held call on the
+            ' secondary. The held dialog then stays on its own agent, and HandleCallFailed and
+            ' HandleCallHungup can tell the two legs apart.
+            Dim targetUserAgent = If(_heldCall IsNot Nothing AndAlso _heldUserAgent IsNot _secondaryUserAgent, EnsureSecondaryUserAgent(), _userAgent)
             _activeUserAgent = targetUserAgent
             _currentCall = New CallRecord() With {
                 .PhoneNumber = number,

@@ -224,6 +224,9 @@ Public Class Form1
         End If
 
         _extensionsFlow.SuspendLayout()
+        For Each oldButton In _extensionsFlow.Controls.OfType(Of Button)().ToList()
+            oldButton.Dispose()
+        Next
         _extensionsFlow.Controls.Clear()
 
         For Each entry In items
@@ -374,8 +377,17 @@ Public Class Form1
         _fileLogger = New FileLogger(_settings.LogDirectory)
         _incomingRingPlayer = New Media.SoundPlayer()
         _databaseLogger = New DatabaseLogger(_settings)
-        ' The previous phone hangs up, unregisters and frees its local port before the new one binds it.
-        _callManager?.SetEnabled(False)
+        ' The previous phone hangs up, unregisters and frees its local port before the new one binds
+        ' it, and its events no longer reach the form.
+        If _callManager IsNot Nothing Then
+            _callManager.SetEnabled(False)
+            RemoveHandler _callManager.CallStatusChanged, AddressOf OnCallStatusChanged
+            RemoveHandler _callManager.PhoneStatusChanged, AddressOf OnPhoneStatusChanged
+            RemoveHandler _callManager.RegistrationStateChanged, AddressOf OnRegistrationStateChanged
+            RemoveHandler _callManager.CallLogged, AddressOf OnCallLogged
+            RemoveHandler _callManager.IncomingCallReceived, AddressOf OnIncomingCallReceived
+            RemoveHandler _callManager.CallEnded, AddressOf OnCallEnded
+        End If
         _callManager = New CallManager(_recordingManager, _databaseLogger)
         AddHandler _callManager.CallStatusChanged, AddressOf OnCallStatusChanged
         AddHandler _callManager.PhoneStatusChanged, AddressOf OnPhoneStatusChanged
@@ -646,11 +658,9 @@ Public Class Form1
             {"SIP", "SIP"}
         }
 
-        For Each pair In replacements
-            ' Each key is replaced in turn across the whole text. Once an earlier key such as
-            ' "Incoming call" has been rewritten, later keys that contain it, such as "Incoming
-            ' call ringing", no longer find a match. The result therefore depends on the order in
-            ' which the dictionary yields its entries.
+        For Each pair In replacements.OrderByDescending(Function(p) p.Key.Length)
+            ' Each key is replaced in turn across the whole text, the longest first, so "Incoming
+            ' call ringing" is translated whole before the shorter "Incoming call" it contains.
             translated = ReplaceIgnoreCase(translated, pair.Key, pair.Value)
         Next
 
@@ -1166,10 +1176,14 @@ Public Class Form1
 
     ''' <summary>
     ''' The recording root and everything built on it depend on the network host, so leaving this
-    ''' field rebuilds the call manager as well as saving.
+    ''' field with a changed value rebuilds the call manager as well as saving. Leaving it unchanged
+    ''' keeps the phone and its call as they are.
     ''' </summary>
     Private Sub txtNetwork_Leave(sender As Object, e As EventArgs)
         If _settings Is Nothing Then
+            Exit Sub
+        End If
+        If txtNetwork.Text.Trim() = _settings.NetworkAddress Then
             Exit Sub
         End If
         _settings.NetworkAddress = txtNetwork.Text.Trim()

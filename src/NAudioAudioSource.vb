@@ -239,7 +239,7 @@ Friend Class NAudioAudioSource
                     ' elapsedTicks is the running total of audio time sent. A full frame adds 160
                     ' * 10,000,000 \ 8000 = 200,000 ticks (20 ms). Waiting against the total means
                     ' a late iteration shortens later waits instead of adding up.
-                    Dim delay = elapsedTicks - pacingClock.ElapsedTicks
+                    Dim delay = elapsedTicks - pacingClock.Elapsed.Ticks
                     If delay > 0 Then Thread.Sleep(TimeSpan.FromTicks(delay))
                 End While
             End Using
@@ -258,8 +258,13 @@ Friend Class NAudioAudioSource
             Return
         End If
 
-        ' Stop any current playback
+        ' Stop any current playback, and let it end, so that it has given the microphone back
+        ' before this playback looks at whether the microphone runs.
+        Dim previousPlayback = _playbackTask
         StopAudioFile()
+        If previousPlayback IsNot Nothing Then
+            Await Task.WhenAny(previousPlayback)
+        End If
 
         ' Prepare Cancellation Token
         _playbackCts = New CancellationTokenSource()

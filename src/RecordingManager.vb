@@ -279,8 +279,14 @@ Public Class RecordingManager
         _micBuffer?.AddSamples(e.Buffer, 0, e.BytesRecorded)
     End Sub
 
+    ''' <summary>
+    ''' Flushes under the state lock, which the mix loop's writes also take, so a capture that stops
+    ''' by itself never flushes in the middle of a write.
+    ''' </summary>
     Private Sub OnRecordingStopped(sender As Object, e As StoppedEventArgs)
-        If _writer IsNot Nothing Then _writer.Flush()
+        SyncLock _stateLock
+            If _writer IsNot Nothing Then _writer.Flush()
+        End SyncLock
     End Sub
 
     Private Sub MixLoop(token As CancellationToken)
@@ -288,11 +294,17 @@ Public Class RecordingManager
         Dim buffer(799) As Single
         Dim watch = Stopwatch.StartNew()
         Dim writtenSamples As Long = 0
+        ' This recording's mixer and writer, kept after StopRecording clears the fields, so the
+        ' loop's last pass still reads and writes its chunk.
+        Dim mixProvider = _mixProvider
+        Dim writer = _writer
 
         While Not token.IsCancellationRequested
-            Dim bytesRead = _mixProvider.Read(buffer, 0, buffer.Length)
+            Dim bytesRead = mixProvider.Read(buffer, 0, buffer.Length)
             If bytesRead > 0 Then
-                _writer.WriteSamples(buffer, 0, bytesRead)
+                SyncLock _stateLock
+                    writer.WriteSamples(buffer, 0, bytesRead)
+                End SyncLock
                 ' Counts the written audio time in 100 ns ticks: 800 samples add 800 ×
                 ' 10,000,000 / 8000 = 1,000,000 ticks (100 ms).
                 writtenSamples += (bytesRead * CLng(10000000) \ 8000)

@@ -133,6 +133,13 @@ Public Class frmlevelsupport
                 End Using
             End Using
 
+            ' A row moved to another customer code leaves a gap in the old code and takes a number
+            ' of the new one, so both are numbered 1..n again.
+            If code <> _selectedCode Then
+                ResequenceRows(_selectedCode)
+                ResequenceRows(code)
+            End If
+
             ' Update tracking variables with new values
             _selectedCode = code
             ' The tracking values follow the new key, so a second edit without reselecting still
@@ -239,7 +246,8 @@ Public Class frmlevelsupport
                 End Using
             End Using
 
-            ClearInputs(keepCode:=False)
+            ' The code stays, so the filter it mirrors keeps showing the customer's other contacts.
+            ClearInputs(keepCode:=True)
             ResequenceRows(oldCode)
             LoadByCode(txtFilterCode.Text.Trim(), suppressSelectionSync:=True)
             MessageBox.Show("حذف انجام شد.", "Level Support", MessageBoxButtons.OK, MessageBoxIcon.Information)

@@ -216,7 +216,7 @@ Namespace SIPSorcery.SIP
         Friend ReadOnly Contacts As New List(Of String)
         Public Property From As SIPFromHeader
         Friend [To] As SIPToHeader
-        Friend CallId As String
+        Public CallId As String
         Friend CSeq As Integer
         Friend CSeqMethod As SIPMethodsEnum
         ''' <summary>-1 leaves the header out (responses).</summary>
