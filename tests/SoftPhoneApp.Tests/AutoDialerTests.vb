@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Job 19 without a far end: the target grid, its filters, Show-ones, and Start with nothing to call.</summary>
+''' <summary>Job 19 without a far end: the target grid, its filters (kept when the form opens again), Show-ones, and Start with nothing to call.</summary>
 Public Class AutoDialerTests
     <Fact>
     Public Sub TargetGridFiltersAndNoTargets()
@@ -29,6 +29,14 @@ Public Class AutoDialerTests
             ' The filters are kept in the profile.
             Dim saved = File.ReadAllText(Path.Combine(BaseDir, "settings_7901.json"))
             Assert.Contains("""AutoDialActivityFilter"":""sales""", saved)
+            ' Opened again, the form shows the stored filters and keeps them.
+            bulk.Close()
+            Field(Of ToolStripMenuItem)(form, "autoDialerToolStripMenuItem").PerformClick()
+            bulk = Application.OpenForms.OfType(Of BulkCallForm)().Last()
+            Assert.Equal({"ad19-a", "sales"}, {Field(Of TextBox)(bulk, "txtFilterUser").Text, Field(Of TextBox)(bulk, "txtFilterActivity").Text})
+            grid = Field(Of DataGridView)(bulk, "dgvTargets")
+            Click(bulk, "btnReload")
+            Assert.Equal({"09121900001", "09121900002"}, numbers())
 
             ' Every target already called today: Start finds nothing to call.
             Sql("UPDATE dbo.AutoDialTargets SET LastCallTime = NOW() WHERE UserName LIKE 'ad19%'")

@@ -62,6 +62,19 @@ Public Class CallTests
         Return 2 * Math.Sqrt(previous * previous + beforePrevious * beforePrevious - coefficient * previous * beforePrevious) / samples.Length
     End Function
 
+    ''' <summary>Sends the phone on port a NOTIFY of another dialog (a subscription ending) and waits for its 200.</summary>
+    Private Shared Sub NotifyUnrelated(user As String, port As Integer)
+        Using udp As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, 0))
+            Dim notify = $"NOTIFY sip:{user}@127.0.0.1:{port} SIP/2.0{vbCrLf}Via: SIP/2.0/UDP {udp.Client.LocalEndPoint};branch=z9hG4bK{Guid.NewGuid():N}{vbCrLf}" &
+                         $"From: <sip:{user}@127.0.0.1>;tag=mwi{vbCrLf}To: <sip:{user}@127.0.0.1>{vbCrLf}Call-ID: {Guid.NewGuid():N}{vbCrLf}CSeq: 1 NOTIFY{vbCrLf}" &
+                         $"Event: message-summary{vbCrLf}Subscription-State: terminated;reason=timeout{vbCrLf}Content-Length: 0{vbCrLf}{vbCrLf}"
+            Dim data = Text.Encoding.ASCII.GetBytes(notify)
+            udp.Send(data, data.Length, "127.0.0.1", port)
+            udp.Client.ReceiveTimeout = 3000
+            Assert.StartsWith("SIP/2.0 200", Text.Encoding.ASCII.GetString(udp.Receive(Nothing)))
+        End Using
+    End Sub
+
     ''' <summary>Opens the window as extension user (its calls only in the history grid) and waits for the registration.</summary>
     Private Shared Function Phone(user As String, port As Integer, Optional transport As String = "UDP") As Form1
         Sql($"DELETE FROM dbo.CallLogs WHERE ExtensionNumber = '{user}'")
@@ -93,8 +106,9 @@ Public Class CallTests
 
     ''' <summary>
     ''' Jobs 5 and 25: the Call button dials, Hang up ends the call with BYE, and the call is logged
-    ''' (Outgoing, its duration, its recording under \\network\recordCall\UTC date\); Enter in the
-    ''' dial box dials too, and the far end's BYE ends and logs that call.
+    ''' (Outgoing, its duration, its recording under \\network\recordCall\UTC date\), and another
+    ''' dialog's NOTIFY during it changes nothing; Enter in the dial box dials too, and the far end's
+    ''' BYE ends and logs that call.
     ''' </summary>
     <Fact>
     Public Sub DialsOutHangsUpAndLogsTheRecordedCall()
@@ -105,6 +119,8 @@ Public Class CallTests
             Using peer As New SippPeer("uas", "8012", 5312)
                 Dial(form, "8012")
                 Assert.True(Connected(form))
+                ' Another dialog's subscription ending leaves the call as it is.
+                NotifyUnrelated("8011", 5311)
                 PumpFor(1100)
                 Click(form, "btnHangup")
                 Assert.True(peer.Succeeded(5000), peer.Errors)
@@ -231,7 +247,8 @@ Public Class CallTests
 
     ''' <summary>
     ''' Jobs 9, 16 and 8: Survey on a 4-character number hangs up; on an answered external call Survey
-    ''' (999), an extension button and Transfer (the typed extension) each send a REFER to their target.
+    ''' (999), an extension button and Transfer (the typed extension) each send a REFER to their target,
+    ''' and the phone dials none of them itself; a transfer that fails is reported.
     ''' </summary>
     <Fact>
     Public Sub TransferSurveyAndExtensionButtonsReferTheCall()
@@ -248,7 +265,9 @@ Public Class CallTests
                 Assert.True(peer.Succeeded(5000), peer.Errors)
                 Assert.Empty(peer.Received("REFER"))
             End Using
-            ' Transfer goes last: it then dials the extension itself, and that call's end would meet the next one.
+            Dim statuses As New Collections.Concurrent.ConcurrentQueue(Of String)
+            AddHandler Calls(form).PhoneStatusChanged, Sub(s, status) statuses.Enqueue(status)
+            AddHandler Calls(form).CallStatusChanged, Sub(s, status) statuses.Enqueue(status)
             Dim transfers As New Dictionary(Of String, Action) From {
                 {"999", Sub() Click(form, "btnSurvey")},
                 {"8054", Sub() Field(Of FlowLayoutPanel)(form, "_extensionsFlow").Controls.OfType(Of Button)().Single(Function(b) CStr(b.Tag) = "8054").PerformClick()},
@@ -265,6 +284,16 @@ Public Class CallTests
                     Assert.Contains($"Refer-To: <sip:{transfer.Key}@127.0.0.1>", peer.Received("REFER").Single())
                 End Using
             Next
+            ' The transfer alone brings the caller to the extension: the phone dials none itself.
+            Assert.DoesNotContain(statuses, Function(status) status.Contains("تماس با 8055"))
+            ' A transfer the far end reports as failed is shown as failed.
+            Using peer As New SippPeer("uas", "09128052001", 5352, transfer:="603 Declined")
+                Dial(form, "09128052001")
+                Assert.True(Connected(form))
+                Click(form, "btnSurvey")
+                Assert.True(peer.Succeeded(8000), peer.Errors)
+                Assert.True(Pump(Function() statuses.Contains("Transfer failed: 999"), 5000))
+            End Using
         Finally
             form.Close()
             LocalExtensionStore.Save(savedExtensions)
@@ -273,15 +302,20 @@ Public Class CallTests
 
     ''' <summary>
     ''' Job 12: Hold sends a re-INVITE with a=sendonly and Resume one with a=sendrecv; a second call
-    ''' made while one is held, then Hold again, swaps them (the second held, the first resumed);
-    ''' Hang up ends the current call, then the held one.
+    ''' made while one is held, then Hold again, swaps them (the second held, the first resumed); a
+    ''' caller then finds the line busy (486). Hang up ends the current call; a third call then goes
+    ''' out beside the held one, and Hang up ends it, then the held one. After another swap, the held
+    ''' call's own hang-up ends the held call, and the current one goes on.
     ''' </summary>
     <Fact>
     Public Sub HoldResumeAndSwapWithASecondCall()
         SippPeer.Register("8062", 5362)
         SippPeer.Register("8063", 5363)
+        SippPeer.Register("8064", 5368)
         Dim form = Phone("8061", 5361)
         Dim hold = Field(Of Button)(form, "btnHold")
+        Dim swapped = False
+        AddHandler Calls(form).CallStatusChanged, Sub(s, status) swapped = swapped OrElse status = "Call swapped"
         Try
             Using first As New SippPeer("uas", "8062", 5362), second As New SippPeer("uas", "8063", 5363)
                 Dial(form, "8062")
@@ -294,21 +328,47 @@ Public Class CallTests
                 Assert.True(Pump(Function() hold.Text = "Resume", 5000))
                 Dial(form, "8063")
                 Assert.True(Connected(form))
-                Dim swapped = False
-                AddHandler Calls(form).CallStatusChanged, Sub(s, status) swapped = swapped OrElse status = "Call swapped"
                 Click(form, "btnHold")
                 Assert.True(Pump(Function() swapped, 5000))
                 Assert.Equal("8062", Calls(form).ActiveCallNumber)
+                Using caller As New SippPeer("uac_cancel", "09128064001", 5366, toUser:="8061")
+                    Assert.True(caller.Succeeded(5000), caller.Errors)
+                    Assert.Contains(caller.Received("SIP/2.0"), Function(m) m.StartsWith("SIP/2.0 486"))
+                End Using
                 Click(form, "btnHangup")
                 Assert.True(first.Succeeded(5000), first.Errors)
+                Using third As New SippPeer("uas", "8064", 5368)
+                    Dial(form, "8064")
+                    Assert.True(Connected(form))
+                    Click(form, "btnHangup")
+                    Assert.True(third.Succeeded(5000), third.Errors)
+                End Using
                 Click(form, "btnHangup")
                 Assert.True(second.Succeeded(5000), second.Errors)
                 Dim directions = Function(peer As SippPeer) peer.Received("INVITE").Select(Function(m) Text.RegularExpressions.Regex.Match(m, "a=(sendrecv|sendonly|recvonly|inactive)").Value)
                 Assert.Equal({"a=sendrecv", "a=sendonly", "a=sendrecv", "a=sendonly", "a=sendrecv"}, directions(first))
                 Assert.Equal({"a=sendrecv", "a=sendonly"}, directions(second))
             End Using
-            Assert.True(Pump(Function() History(form).Count = 2, 5000))
+            Assert.True(Pump(Function() History(form).Count = 3, 5000))
             Assert.True(Idle(form) AndAlso Not Calls(form).IsOnHold)
+
+            Using first As New SippPeer("uas", "8062", 5362), second As New SippPeer("uas_hold_bye", "8063", 5363, pauseMs:=1000)
+                Dial(form, "8062")
+                Assert.True(Connected(form))
+                Click(form, "btnHold")
+                Assert.True(Pump(Function() Calls(form).IsOnHold, 5000))
+                Dial(form, "8063")
+                Assert.True(Connected(form))
+                swapped = False
+                Click(form, "btnHold")
+                Assert.True(Pump(Function() swapped, 5000))
+                Assert.True(second.Succeeded(5000), second.Errors)
+                Assert.True(Pump(Function() Not Calls(form).IsOnHold, 3000))
+                Assert.Equal("8062", Calls(form).ActiveCallNumber)
+                Click(form, "btnHangup")
+                Assert.True(first.Succeeded(5000), first.Errors)
+            End Using
+            Assert.True(Pump(Function() History(form).Count = 5, 5000))
         Finally
             form.Close()
         End Try
@@ -317,7 +377,8 @@ Public Class CallTests
     ''' <summary>
     ''' Job 13 and playback: the far end's RFC 2833 "#" arrives as DtmfReceived; digits, * and # typed
     ''' during the call reach the far end as RFC 2833 events; a WAV played into the call reaches it as
-    ''' PCMU that decodes to the file's samples. The far end's SDP names a port this test listens on.
+    ''' PCMU that decodes to the file's samples, also when it replaces a file still playing. The far
+    ''' end's SDP names a port this test listens on.
     ''' </summary>
     <Fact>
     Public Sub DtmfBothWaysAndPlayedAudioReachTheFarEnd()
@@ -353,9 +414,20 @@ Public Class CallTests
                 Using writer As New NAudio.Wave.WaveFileWriter(wav, New NAudio.Wave.WaveFormat(8000, 16, 1))
                     writer.WriteSamples(samples, 0, samples.Length)
                 End Using
+                ' A file started while a silent one still plays replaces it: the microphone stays
+                ' off during the file and comes back after it.
+                Dim silence = Path.Combine(Path.GetTempPath(), "softphone-silence.wav")
+                Using writer As New NAudio.Wave.WaveFileWriter(silence, New NAudio.Wave.WaveFormat(8000, 16, 1))
+                    writer.WriteSamples(New Short(7999) {}, 0, 8000)
+                End Using
+                Dim replaced = Calls(form).PlayAudioFileAsync(silence)
+                PumpFor(200)
                 Dim play = Calls(form).PlayAudioFileAsync(wav)
                 Assert.True(Pump(Function() play.IsCompleted, 5000))
                 PumpFor(200)
+                Dim afterPlayback = packets.Count
+                PumpFor(300)
+                Assert.True(packets.Count > afterPlayback, "the microphone did not come back after the file")
                 Click(form, "btnHangup")
                 Assert.True(peer.Succeeded(5000), peer.Errors)
             Finally

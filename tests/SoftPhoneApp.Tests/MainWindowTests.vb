@@ -15,7 +15,7 @@ Public Class MainWindowTests
         form.GetType().GetMethod(handlerName, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {form, EventArgs.Empty})
     End Sub
 
-    ''' <summary>Jobs 2, 23 and 27: the settings panel, its password, Save's checks and the boxes that save at once.</summary>
+    ''' <summary>Jobs 2, 23 and 27: the settings panel, its password, typing into its boxes, Save's checks and the boxes that save at once.</summary>
     <Fact>
     Public Sub SaveSettingsChecksTheFieldsAndOptionsSaveAtOnce()
         File.Delete(Path.Combine(BaseDir, "settings_7202.json"))
@@ -32,6 +32,15 @@ Public Class MainWindowTests
             Assert.False(auto314.Visible)
             Text(form, "txtPassSetting").Text = "<SETTINGS_PASSWORD>"
             Assert.True(auto314.Visible AndAlso Field(Of Button)(form, "btnDownloadRecording").Enabled)
+
+            ' Digits typed into the settings boxes stay there instead of going to the dial box.
+            For Each box In {"txtSipServer", "txtSipPassword", "txtDatabaseServer", "txtDatabaseName", "txtDatabaseUser", "txtDatabasePassword", "txtIncomingRingTone", "txtSoundOfSaf"}
+                form.ActiveControl = Text(form, box)
+                Dim typed As New KeyPressEventArgs("5"c)
+                form.GetType().GetMethod("Form1_KeyPress", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {form, typed})
+                Assert.False(typed.Handled, box)
+            Next
+            Assert.Equal("", Text(form, "txtDialNumber").Text)
 
             Messages.Clear()
             Text(form, "txtSipServer").Text = ""
@@ -67,7 +76,11 @@ Public Class MainWindowTests
         End Try
     End Sub
 
-    ''' <summary>Job 3: the Profiles menu lists the saved profiles and loading one (same local port) re-initializes the phone.</summary>
+    ''' <summary>
+    ''' Job 3: the Profiles menu lists the saved profiles and loading one (same local port)
+    ''' re-initializes the phone; the replaced phone is unhooked, and leaving the unchanged network
+    ''' box keeps the new one.
+    ''' </summary>
     <Fact>
     Public Sub ProfilesMenuLoadsAnotherProfile()
         WriteProfile(NewSettings("7302", 5182))
@@ -76,22 +89,45 @@ Public Class MainWindowTests
             Dim menu = Field(Of ToolStripMenuItem)(form, "profilesToolStripMenuItem")
             menu.ShowDropDown()
             Dim item = menu.DropDownItems.Cast(Of ToolStripItem)().Single(Function(i) i.Text = "settings_7302")
+            Dim previous = Field(Of CallManager)(form, "_callManager")
             item.PerformClick()
             Assert.Equal("7302", Text(form, "txtSipUser").Text)
             Assert.EndsWith("settings_7302.json", File.ReadAllText(Path.Combine(BaseDir, "settings_last.txt")))
             Assert.True(Registered(form))
+            ' The replaced phone no longer reports to the window.
+            previous.SetPaused(True)
+            Assert.NotEqual("Phone paused", Field(Of Label)(form, "lblPhoneStatus").Text)
+            ' Leaving the network box unchanged keeps the phone as it is.
+            Dim current = Field(Of CallManager)(form, "_callManager")
+            Invoke(form, "txtNetwork_Leave")
+            Assert.Same(current, Field(Of CallManager)(form, "_callManager"))
         Finally
             form.Close()
         End Try
     End Sub
 
-    ''' <summary>Job 11: Disable unregisters (the PBX answers a call to the user with 404), Enable registers again.</summary>
+    ''' <summary>
+    ''' Job 11: Disable ends a call and closes its recording, and unregisters (the PBX answers a call
+    ''' to the user with 404); Enable registers again.
+    ''' </summary>
     <Fact>
     Public Sub DisableAndEnableThePhone()
         Dim form = OpenMainWindow(NewSettings("7401", 5192))
         Try
             Assert.True(Registered(form))
-            Click(form, "btnDisable")
+            ' Disabled during a call, the phone hangs up and closes the call's recording.
+            SippPeer.Register("7402", 5194)
+            Using callee As New SippPeer("uas", "7402", 5194)
+                Text(form, "txtDialNumber").Text = "7402"
+                Click(form, "btnCall")
+                Assert.True(Pump(Function() Field(Of Label)(form, "lblPhoneStatus").Text = "Call connected", 8000))
+                Dim recording = Field(Of RecordingManager)(form, "_recordingManager").CurrentFilePath
+                Click(form, "btnDisable")
+                Assert.True(callee.Succeeded(5000), callee.Errors)
+                Using reader As New NAudio.Wave.WaveFileReader(New FileStream(recording, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                    Assert.True(reader.Length > 0, "the recording's header counts no audio")
+                End Using
+            End Using
             Assert.Equal("Enable", Field(Of Button)(form, "btnDisable").Text)
             Assert.Contains("Disabled", Field(Of Label)(form, "lblConnectionStatus").Text)
             Using caller As New SippPeer("uac_cancel", "09127401001", 5193, toUser:="7401")

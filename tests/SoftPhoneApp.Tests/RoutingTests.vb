@@ -71,7 +71,10 @@ Public Class RoutingTests
         End Try
     End Sub
 
-    ''' <summary>Job 19: Start dials each pending target, plays the message and stores the digits pressed.</summary>
+    ''' <summary>
+    ''' Job 19: Start dials each pending target, plays the message and stores the digits pressed; Stop
+    ''' and a new Start while the stopped run still ends its call leave the new run going.
+    ''' </summary>
     <Fact>
     Public Sub AutoDialerCallsTheTargetsAndStoresTheDigits()
         Sql("DELETE FROM dbo.AutoDialTargets WHERE UserName = 'ad19run'")
@@ -94,6 +97,27 @@ Public Class RoutingTests
             Assert.Equal("#", CStr(target(0)))
             Assert.Equal(DateTime.Today, CDate(target(1)).Date)
             Assert.True(Pump(Function() Field(Of Button)(bulk, "btnStart").Enabled, 5000))
+
+            ' Stop, then Start again while the stopped run still finishes its call: the new run calls
+            ' all its targets.
+            Sql("INSERT INTO dbo.AutoDialTargets (PhoneNumber, UserName, Faaliat, NoeFaaliat) VALUES ('8121', 'ad19run', 'x', 'y'), ('8122', 'ad19run', 'x', 'y')")
+            SippPeer.Register("908121", 5414)
+            SippPeer.Register("908122", 5418)
+            SippPeer.Register("908123", 5422)
+            Dim tones = 0
+            Using stopped As New SippPeer("uas", "908123", 5422), first As New SippPeer("uas", "908121", 5414), second As New SippPeer("uas", "908122", 5418)
+                Field(Of TextBox)(bulk, "txtTestCallNumber").Text = "8123"
+                Click(bulk, "btnStart")
+                AddHandler Field(Of List(Of CallManager))(bulk, "_workerManagers")(0).DtmfReceived, Sub(s, tone) tones += 1
+                Assert.True(Pump(Function() tones = 1, 10000))
+                PumpFor(2000)
+                Click(bulk, "btnStop")
+                Assert.True(stopped.Succeeded(5000), stopped.Errors)
+                Field(Of TextBox)(bulk, "txtTestCallNumber").Text = ""
+                Click(bulk, "btnStart")
+                Assert.True(first.Succeeded(20000), first.Errors)
+                Assert.True(second.Succeeded(20000), second.Errors)
+            End Using
         Finally
             bulk?.Close()
             form.Close()

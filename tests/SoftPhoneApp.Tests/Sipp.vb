@@ -20,16 +20,17 @@ Public NotInheritable Class SippPeer
 
     ''' <summary>
     ''' Starts scenario as user (-s, also the digest user) on port. Keys: to (whom a caller calls),
-    ''' rtpport (the RTP port its SDP names, default port+1000); pauseMs is the length of its pauses.
+    ''' rtpport (the RTP port its SDP names, default port+1000), transfer (the status a transfer's
+    ''' NOTIFY reports); pauseMs is the length of its pauses.
     ''' </summary>
     Public Sub New(scenario As String, user As String, port As Integer, Optional toUser As String = "",
-                   Optional rtpPort As Integer = 0, Optional pauseMs As Integer = 0)
+                   Optional rtpPort As Integer = 0, Optional pauseMs As Integer = 0, Optional transfer As String = "200 OK")
         _trace = Path.Combine(Path.GetTempPath(), $"sipp-{user}-{port}.log")
         For Each ext In {"", ".err", ".out"}
             File.Delete(_trace & ext)
         Next
         Dim args = $"127.0.0.1:5060 -sf {Path.Combine(BaseDir, "Scenarios", scenario & ".xml")} -s {user} -au {user} -ap secret " &
-                   $"-i 127.0.0.1 -p {port} -mp {port + 2000} -key to '{toUser}' -key rtpport {If(rtpPort = 0, port + 1000, rtpPort)} " &
+                   $"-i 127.0.0.1 -p {port} -mp {port + 2000} -key to '{toUser}' -key rtpport {If(rtpPort = 0, port + 1000, rtpPort)} -key transfer '{transfer}' " &
                    $"-d {pauseMs} -m 1 -nostdin -timeout 30 -timeout_error -trace_msg -message_file {_trace} -trace_err -error_file {_trace}.err"
         ' Its screen goes to a file: reading it through pipes would hold thread-pool threads the phone needs.
         _process = Process.Start(New ProcessStartInfo("/bin/sh", $"-c ""exec sipp {args} >{_trace}.out 2>&1 </dev/null""") With {
