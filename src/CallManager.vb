@@ -1359,7 +1359,7 @@ Public Class CallManager
 
     ''' <summary>
     ''' The call is logged and cleared before transferring, and the blind transfer alone brings the
-    ''' caller to the extension. A refused transfer is reported.
+    ''' caller to the extension; the phone is then ready. A refused transfer is reported.
     ''' </summary>
     Public Async Function TransferAsync(extensionNumber As String) As Task
         If Not _isEnabled Then
@@ -1386,7 +1386,9 @@ Public Class CallManager
             Dim transferred = Await GetActiveUserAgent().BlindTransfer(targetUri, TimeSpan.FromSeconds(30), CancellationToken.None, Nothing, Nothing, Nothing)
             If Not transferred Then
                 RaiseEvent CallStatusChanged(Me, $"Transfer failed: {extensionNumber}")
+                Return
             End If
+            RaiseEvent PhoneStatusChanged(Me, "Phone ready")
         Catch ex As Exception
             RaiseEvent CallStatusChanged(Me, $"خطا در انتقال: {ex.Message}")
         End Try

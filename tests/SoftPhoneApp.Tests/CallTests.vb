@@ -248,7 +248,7 @@ Public Class CallTests
     ''' <summary>
     ''' Jobs 9, 16 and 8: Survey on a 4-character number hangs up; on an answered external call Survey
     ''' (999), an extension button and Transfer (the typed extension) each send a REFER to their target,
-    ''' and the phone dials none of them itself; a transfer that fails is reported.
+    ''' after which the phone is ready and dials none of them itself; a transfer that fails is reported.
     ''' </summary>
     <Fact>
     Public Sub TransferSurveyAndExtensionButtonsReferTheCall()
@@ -282,6 +282,7 @@ Public Class CallTests
                     transfer.Value.Invoke()
                     Assert.True(peer.Succeeded(8000), peer.Errors)
                     Assert.Contains($"Refer-To: <sip:{transfer.Key}@127.0.0.1>", peer.Received("REFER").Single())
+                    Assert.True(Pump(Function() Field(Of Label)(form, "lblPhoneStatus").Text = "Phone ready", 3000), transfer.Key)
                 End Using
             Next
             ' The transfer alone brings the caller to the extension: the phone dials none itself.
