@@ -1381,17 +1381,26 @@ Public Class CallManager
             _currentCall = Nothing
             RaiseEvent CallStatusChanged(Me, $"در حال انتقال به داخلی {extensionNumber}")
 
-            Dim targetUri = BuildSipUri($"sip:{extensionNumber}@{_settings.SipServerIp}")
-
-            Dim transferred = Await GetActiveUserAgent().BlindTransfer(targetUri, TimeSpan.FromSeconds(30), CancellationToken.None, Nothing, Nothing, Nothing)
-            If Not transferred Then
-                RaiseEvent CallStatusChanged(Me, $"Transfer failed: {extensionNumber}")
-                Return
-            End If
-            RaiseEvent PhoneStatusChanged(Me, "Phone ready")
+            Await BlindTransferToAsync(extensionNumber)
         Catch ex As Exception
             RaiseEvent CallStatusChanged(Me, $"خطا در انتقال: {ex.Message}")
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Blind-transfers the active call to the extension and awaits the outcome: 'Phone ready' once
+    ''' it succeeds, a "Transfer failed" status when the far end refuses it.
+    ''' </summary>
+    Private Async Function BlindTransferToAsync(extensionNumber As String) As Task
+        Dim targetUri = BuildSipUri($"sip:{extensionNumber}@{_settings.SipServerIp}")
+
+        Dim transferred = Await GetActiveUserAgent().BlindTransfer(targetUri, TimeSpan.FromSeconds(30), CancellationToken.None, Nothing, Nothing, Nothing)
+        If Not transferred Then
+            RaiseEvent CallStatusChanged(Me, $"Transfer failed: {extensionNumber}")
+            Return
+        End If
+
+        RaiseEvent PhoneStatusChanged(Me, "Phone ready")
     End Function
 
     ''' <summary>
@@ -1426,16 +1435,8 @@ Public Class CallManager
             _currentCall = Nothing
             RaiseEvent CallStatusChanged(Me, $"Transferring to extension {extensionNumber}")
 
-            Dim targetUri = BuildSipUri($"sip:{extensionNumber}@{_settings.SipServerIp}")
-
             ' The transfer's outcome is awaited, so a refused transfer is reported, not 'Phone ready'.
-            Dim transferred = Await GetActiveUserAgent().BlindTransfer(targetUri, TimeSpan.FromSeconds(30), CancellationToken.None, Nothing, Nothing, Nothing)
-            If Not transferred Then
-                RaiseEvent CallStatusChanged(Me, $"Transfer failed: {extensionNumber}")
-                Return
-            End If
-
-            RaiseEvent PhoneStatusChanged(Me, "Phone ready")
+            Await BlindTransferToAsync(extensionNumber)
         Catch ex As Exception
             RaiseEvent CallStatusChanged(Me, $"Transfer failed: {ex.Message}")
         End Try
