@@ -523,7 +523,7 @@ Public Class CallManager
     Private Sub OnIncomingCall(userAgent As SIPUserAgent, sipRequest As SIPRequest)
         If _currentCall IsNot Nothing OrElse _pendingIncomingUas IsNot Nothing OrElse _heldCall IsNot Nothing Then
             ' The busy reply is started but not awaited.
-            Dim busyTask = _sipTransport?.SendResponseAsync(SIPResponse.GetResponse(sipRequest, SIPResponseStatusCodesEnum.BusyHere, Nothing))
+            _sipTransport?.SendResponseAsync(SIPResponse.GetResponse(sipRequest, SIPResponseStatusCodesEnum.BusyHere, Nothing))
             RaiseEvent CallStatusChanged(Me, "Incoming call rejected: line busy.")
             Return
         End If
@@ -743,7 +743,7 @@ Public Class CallManager
         Try
             Dim ringToneResponse = SIPResponse.GetResponse(sipRequest, SIPResponseStatusCodesEnum.Ringing, Nothing)
             ' The send is started but not awaited.
-            Dim sendTask = _sipTransport.SendResponseAsync(ringToneResponse)
+            _sipTransport.SendResponseAsync(ringToneResponse)
             RaiseEvent CallStatusChanged(Me, "Ringing response sent (transport)")
         Catch ex As Exception
             RaiseEvent CallStatusChanged(Me, $"Ringing response failed: {ex.Message}")
@@ -755,7 +755,7 @@ Public Class CallManager
     ''' channel. The full ContactURI property is preferred. ContactHost carries only the IP. Skipped
     ''' when no local IPv4 was found.
     ''' </summary>
-    Private Sub ApplyRegistrationContactOverride(localIp As System.Net.IPAddress)
+    Private Sub ApplyRegistrationContactOverride(localIp As IPAddress)
         If localIp Is Nothing Then Return
         If _registrationUserAgent Is Nothing Then Return
 
@@ -821,22 +821,22 @@ Public Class CallManager
         Return CType(Activator.CreateInstance(uaType, New Object() {_sipTransport, _settings.SipUsername, _settings.SipPassword, proxyUri}), SIPRegistrationUserAgent)
     End Function
 
-    Public Function GetLocalIPv4Address() As System.Net.IPAddress
-        Dim serverIp As System.Net.IPAddress = Nothing
+    Public Function GetLocalIPv4Address() As IPAddress
+        Dim serverIp As IPAddress = Nothing
         If Not String.IsNullOrWhiteSpace(_settings?.SipServerIp) Then
-            System.Net.IPAddress.TryParse(_settings.SipServerIp, serverIp)
+            IPAddress.TryParse(_settings.SipServerIp, serverIp)
         End If
-        Dim candidates As New List(Of System.Net.IPAddress)
-        For Each adapter In System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces()
-            If adapter.OperationalStatus <> System.Net.NetworkInformation.OperationalStatus.Up Then
+        Dim candidates As New List(Of IPAddress)
+        For Each adapter In NetworkInterface.GetAllNetworkInterfaces()
+            If adapter.OperationalStatus <> OperationalStatus.Up Then
                 Continue For
             End If
             For Each unicast In adapter.GetIPProperties().UnicastAddresses
                 Dim address = unicast.Address
-                If address.AddressFamily <> System.Net.Sockets.AddressFamily.InterNetwork Then
+                If address.AddressFamily <> AddressFamily.InterNetwork Then
                     Continue For
                 End If
-                If System.Net.IPAddress.IsLoopback(address) Then
+                If IPAddress.IsLoopback(address) Then
                     Continue For
                 End If
                 Dim addressText = address.ToString()
@@ -859,7 +859,7 @@ Public Class CallManager
     ''' <summary>
     ''' Compares only the first three bytes, as for a /24 mask.
     ''' </summary>
-    Private Function IsSame24Subnet(first As System.Net.IPAddress, second As System.Net.IPAddress) As Boolean
+    Private Function IsSame24Subnet(first As IPAddress, second As IPAddress) As Boolean
         Dim firstBytes = first.GetAddressBytes()
         Dim secondBytes = second.GetAddressBytes()
         Return firstBytes(0) = secondBytes(0) AndAlso firstBytes(1) = secondBytes(1) AndAlso firstBytes(2) = secondBytes(2)
@@ -1034,8 +1034,8 @@ Public Class CallManager
             Return
         ElseIf _currentCall Is Nothing AndAlso _heldCall IsNot Nothing Then
             Try
-                Dim activeUserAgent = If(_heldUserAgent, _userAgent)
-                activeUserAgent?.Hangup()
+                Dim heldUserAgent = If(_heldUserAgent, _userAgent)
+                heldUserAgent?.Hangup()
             Catch ex As Exception
                 RaiseEvent CallStatusChanged(Me, $"Hangup failed: {ex.Message}")
             Finally
@@ -1472,13 +1472,10 @@ Public Class CallManager
             Return
         End If
 
-        Dim body As String = If(sipRequest?.Body, String.Empty)
-        Dim lowerBody = body.ToLowerInvariant()
-        Dim eventHeader As String = If(sipRequest?.Header?.Event, String.Empty)
-        Dim eventHeaderLower = eventHeader.ToLowerInvariant()
+        Dim lowerBody = If(sipRequest?.Body, String.Empty).ToLowerInvariant()
+        Dim eventHeaderLower = If(sipRequest?.Header?.Event, String.Empty).ToLowerInvariant()
         Dim subStateLower As String = If(sipRequest?.Header?.SubscriptionState, String.Empty).ToLowerInvariant()
-        Dim notifySummary = $"NOTIFY event={eventHeaderLower} state={subStateLower} bodyLen={lowerBody.Length}"
-        RaiseEvent CallStatusChanged(Me, notifySummary)
+        RaiseEvent CallStatusChanged(Me, $"NOTIFY event={eventHeaderLower} state={subStateLower} bodyLen={lowerBody.Length}")
 
         ' For example, Subscription-State "terminated;reason=noresource" contains "terminated".
         Dim shouldCancel = subStateLower.Contains("terminated") OrElse
@@ -1766,9 +1763,7 @@ Public Class CallManager
         Try
             ' The trailing 60 is passed as the library's ring timeout in seconds. Exceptions
             ' become False so that DialAsync finalizes the call.
-            Dim successful = Await userAgent.Call(targetUri, _settings.SipUsername, _settings.SipPassword, _mediaSession, 60)
-
-            Return successful
+            Return Await userAgent.Call(targetUri, _settings.SipUsername, _settings.SipPassword, _mediaSession, 60)
         Catch ex As Exception
             RaiseEvent CallStatusChanged(Me, $"خطا در تماس: {ex.Message}")
             Return False
