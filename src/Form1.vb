@@ -203,11 +203,11 @@ Public Class Form1
         Tell = CorrectPhone(Tell)
         ' CorrectPhone runs again inside levelsupport. Repeating it changes nothing, since it
         ' keeps only digits and at most the last ten of them.
-        Dim TableNameType As Tuple(Of String, String) = levelsupport(Tell)
-        Dim strNoeKasbOKar As String = TableNameType.Item1
-        Dim strShomareMoshtari As String = TableNameType.Item2
-        Dim kasbokar = EndOfPoshtibani(strShomareMoshtari)
-        If (kasbokar = True) Then
+        Dim levelAndCode As Tuple(Of String, String) = levelsupport(Tell)
+        Dim strNoeKasbOKar As String = levelAndCode.Item1
+        Dim strShomareMoshtari As String = levelAndCode.Item2
+        Dim expired = EndOfPoshtibani(strShomareMoshtari)
+        If (expired = True) Then
             Return "expire"
         Else
             Return strNoeKasbOKar
@@ -484,7 +484,7 @@ Public Class Form1
             _settings.SipUsername = txtSipUser.Text.Trim()
             _settings.SipPassword = txtSipPassword.Text.Trim()
             Dim localPort As Integer
-            If Not Integer.TryParse(txtSipLocalPort.Text.Trim(), localPort) OrElse localPort <= 0 OrElse localPort > 65535 Then
+            If Not Integer.TryParse(txtSipLocalPort.Text.Trim(), localPort) OrElse localPort <= 0 OrElse localPort > Net.IPEndPoint.MaxPort Then
                 MessageBox.Show("Invalid local SIP port.", "Settings", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Exit Sub
             End If
@@ -730,7 +730,7 @@ Public Class Form1
 
         Try
             Dim gconnect As New DialsWriter
-            gconnect.gAp($"INSERT INTO DialsNew(src, dst) VALUES ({normalizedNumber}, {314})")
+            gconnect.gAp($"INSERT INTO DialsNew(src, dst) VALUES ({normalizedNumber}, 314)")
             LogInfo($"SaveDials inserted src={normalizedNumber} dst=314")
         Catch ex As Exception
             LogInfo($"SaveDials failed for '{number}': {ex.Message}")
@@ -1032,8 +1032,7 @@ Public Class Form1
         profilesToolStripMenuItem.DropDownItems.Clear()
         profilesToolStripMenuItem.DropDownItems.Add(profilesReloadToolStripMenuItem)
 
-        Dim baseDirs = AppDomain.CurrentDomain.BaseDirectory
-        Dim files = IO.Directory.GetFiles(baseDirs, $"{SettingsFileBase}_*.json")
+        Dim files = IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, $"{SettingsFileBase}_*.json")
         For Each file In files
             Dim item As New ToolStripMenuItem(IO.Path.GetFileNameWithoutExtension(file))
             item.Tag = file
@@ -1259,8 +1258,7 @@ Public Class Form1
         _settingsPanelVisible = visible
         btnToggleSettings.Text = If(visible, "بستن تنظیمات", "تنظیمات")
         If adjustSize Then
-            Dim delta As Integer = _settingsPanelExpandedHeight
-            Dim heightDelta As Integer = If(visible, delta, -delta)
+            Dim heightDelta As Integer = If(visible, _settingsPanelExpandedHeight, -_settingsPanelExpandedHeight)
             Dim newHeight As Integer = Me.ClientSize.Height + heightDelta
             If newHeight > 0 Then
                 Me.ClientSize = New Size(Me.ClientSize.Width, newHeight)
@@ -1543,8 +1541,7 @@ Public Class Form1
             Await _callManager.PlayAudioFileAsync(filePath)
 
         Catch ex As Exception
-            Dim playbackError As Exception = ex
-            LogInfo($"SAF auto answer playback failed: {playbackError.Message}")
+            LogInfo($"SAF auto answer playback failed: {ex.Message}")
         Finally
             ' Runs after playback ends or fails. The call is hung up only while it is still an
             ' active incoming call, so a caller who already left is not hung up a second time.
