@@ -15,10 +15,10 @@ Friend Class NAudioAudioSource
 
     Private ReadOnly _waveInLock As New Object
     Private ReadOnly _supportedFormats As List(Of AudioFormat) = New List(Of AudioFormat) From {
-    New AudioFormat(SIPSorceryMedia.Abstractions.AudioCodecsEnum.PCMU, 0, 8000, 1, String.Empty),
-    New AudioFormat(SIPSorceryMedia.Abstractions.AudioCodecsEnum.PCMA, 0, 8000, 1, String.Empty)
+    New AudioFormat(AudioCodecsEnum.PCMU, 0, 8000, 1, String.Empty),
+    New AudioFormat(AudioCodecsEnum.PCMA, 0, 8000, 1, String.Empty)
 }
-    Private _waveIn As NAudio.Wave.WaveInEvent
+    Private _waveIn As WaveInEvent
     Private _isPaused As Boolean
     Private _formatFilter As Func(Of AudioFormat, Boolean)
     Private _selectedFormat As AudioFormat = _supportedFormats.First()
@@ -35,9 +35,9 @@ Friend Class NAudioAudioSource
             If _waveIn IsNot Nothing Then Return
             ' At 8 kHz, 16-bit mono, 20 ms buffers hold 160 samples (320 bytes), the same frame
             ' size the file playback loop produces.
-            _waveIn = New NAudio.Wave.WaveInEvent With {
+            _waveIn = New WaveInEvent With {
                 .DeviceNumber = 0,
-                .WaveFormat = New NAudio.Wave.WaveFormat(8000, 16, 1),
+                .WaveFormat = New WaveFormat(8000, 16, 1),
                 .BufferMilliseconds = 20
             }
             AddHandler _waveIn.DataAvailable, AddressOf OnWaveInDataAvailable
@@ -48,13 +48,13 @@ Friend Class NAudioAudioSource
     ''' <summary>
     ''' A normal stop has no exception, so only capture failures are reported.
     ''' </summary>
-    Private Sub OnWaveInStopped(sender As Object, e As NAudio.Wave.StoppedEventArgs)
+    Private Sub OnWaveInStopped(sender As Object, e As StoppedEventArgs)
         If e.Exception IsNot Nothing Then
             RaiseEvent OnAudioSourceError(e.Exception.Message)
         End If
     End Sub
 
-    Private Sub OnWaveInDataAvailable(sender As Object, e As NAudio.Wave.WaveInEventArgs)
+    Private Sub OnWaveInDataAvailable(sender As Object, e As WaveInEventArgs)
         Dim bytesPerSample As Integer = 2
         ' Two bytes per 16-bit mono sample. An odd trailing byte is not counted as a sample.
         Dim samplesRecorded As Integer = e.BytesRecorded \ bytesPerSample
@@ -66,10 +66,10 @@ Friend Class NAudioAudioSource
 
         ' raise raw sample event
         Dim samplesPerSecond As UInteger = 8000
-        ' This is the duration in milliseconds, despite the name. For example, 160 samples * 1000
-        ' \ 8000 = 20 ms. Integer division truncates, so 100 samples gives 12 ms.
-        Dim ticksPerSample As UInteger = CUInt((samplesRecorded * 1000L) \ samplesPerSecond)
-        RaiseEvent OnAudioSourceRawSample(CType(samplesPerSecond, AudioSamplingRatesEnum), ticksPerSample, pcmSamples)
+        ' For example, 160 samples * 1000 \ 8000 = 20 ms. Integer division truncates, so 100
+        ' samples gives 12 ms.
+        Dim durationMilliseconds As UInteger = CUInt((samplesRecorded * 1000L) \ samplesPerSecond)
+        RaiseEvent OnAudioSourceRawSample(CType(samplesPerSecond, AudioSamplingRatesEnum), durationMilliseconds, pcmSamples)
 
         ' encode to target audio format (PCMU or PCMA)
         Dim encodedSample(0 To samplesRecorded - 1) As Byte
@@ -87,10 +87,9 @@ Friend Class NAudioAudioSource
     End Sub
 
     Public Function GetAudioSourceFormats() As List(Of AudioFormat) Implements IAudioSource.GetAudioSourceFormats
-        Dim result = If(_formatFilter IsNot Nothing,
+        Return If(_formatFilter IsNot Nothing,
             _supportedFormats.Where(Function(f) _formatFilter(f)).ToList(),
             _supportedFormats.ToList())
-        Return result
     End Function
 
     Public Sub SetAudioSourceFormat(audioFormat As AudioFormat) Implements IAudioSource.SetAudioSourceFormat
@@ -179,19 +178,17 @@ Friend Class NAudioAudioSource
             If Not wasPaused Then PauseAudio().Wait()
             Using reader As New AudioFileReader(path)
                 ' Set up resampling to 8kHz
-                Dim resampler As ISampleProvider = reader
                 ' The file is resampled to 8 kHz whatever its own rate is.
-                Dim resampling As ISampleProvider = New WdlResamplingSampleProvider(resampler, 8000)
+                Dim resampling As ISampleProvider = New WdlResamplingSampleProvider(reader, 8000)
                 Dim monoProvider As ISampleProvider = resampling
                 ' Convert to mono if needed
                 If resampling.WaveFormat.Channels > 1 Then
                     ' Halving each channel averages them, so a full-scale stereo signal stays in
                     ' range.
-                    Dim stereoToMono = New StereoToMonoSampleProvider(resampling) With {
+                    monoProvider = New StereoToMonoSampleProvider(resampling) With {
                         .LeftVolume = 0.5F,
                         .RightVolume = 0.5F
                     }
-                    monoProvider = stereoToMono
                 End If
                 ' Prepare frame buffer (20ms: 160 samples)
                 Dim frame(0 To 159) As Single
@@ -218,11 +215,11 @@ Friend Class NAudioAudioSource
                         pcmSamples(i) = CShort(sample * Short.MaxValue)
                     Next
                     ' Raw Sample Event
-                    RaiseEvent OnAudioSourceRawSample(CType(8000, AudioSamplingRatesEnum), CType(samplesRead * 1000L \ 8000, UInteger), pcmSamples)
+                    RaiseEvent OnAudioSourceRawSample(AudioSamplingRatesEnum.Rate8KHz, CType(samplesRead * 1000L \ 8000, UInteger), pcmSamples)
 
                     ' Encode
                     Dim encoded(0 To samplesRead - 1) As Byte
-                    If _selectedFormat.Codec = SIPSorceryMedia.Abstractions.AudioCodecsEnum.PCMA Then
+                    If _selectedFormat.Codec = AudioCodecsEnum.PCMA Then
                         For i = 0 To samplesRead - 1
                             encoded(i) = ALawEncoder.LinearToALawSample(pcmSamples(i))
                         Next

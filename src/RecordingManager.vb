@@ -293,28 +293,27 @@ Public Class RecordingManager
         ' 800 samples = 100 ms at 8000 Hz mono.
         Dim buffer(799) As Single
         Dim watch = Stopwatch.StartNew()
-        Dim writtenSamples As Long = 0
+        Dim writtenTicks As Long = 0
         ' This recording's mixer and writer, kept after StopRecording clears the fields, so the
         ' loop's last pass still reads and writes its chunk.
         Dim mixProvider = _mixProvider
         Dim writer = _writer
 
         While Not token.IsCancellationRequested
-            Dim bytesRead = mixProvider.Read(buffer, 0, buffer.Length)
-            If bytesRead > 0 Then
+            Dim samplesRead = mixProvider.Read(buffer, 0, buffer.Length)
+            If samplesRead > 0 Then
                 SyncLock _stateLock
-                    writer.WriteSamples(buffer, 0, bytesRead)
+                    writer.WriteSamples(buffer, 0, samplesRead)
                 End SyncLock
                 ' Counts the written audio time in 100 ns ticks: 800 samples add 800 ×
                 ' 10,000,000 / 8000 = 1,000,000 ticks (100 ms).
-                writtenSamples += (bytesRead * CLng(10000000) \ 8000)
+                writtenTicks += (samplesRead * TimeSpan.TicksPerSecond \ 8000)
 
-                Dim targetTimeTicks = writtenSamples
                 Dim actualTimeTicks = watch.Elapsed.Ticks
                 ' Sleeps until wall-clock time reaches the written audio time, so the file
                 ' grows at real-time speed. When the loop is behind there is no sleep, and it
                 ' catches up.
-                Dim delay = targetTimeTicks - actualTimeTicks
+                Dim delay = writtenTicks - actualTimeTicks
                 If delay > 0 Then
                     Thread.Sleep(TimeSpan.FromTicks(delay))
                 End If
