@@ -31,8 +31,8 @@ Partial Class BulkCallForm
         Me.btnShowOnes = New System.Windows.Forms.Button()
         Me.lblFilterActivity = New System.Windows.Forms.Label()
         Me.txtFilterActivity = New System.Windows.Forms.TextBox()
-        Me.lblFilterFaaliat = New System.Windows.Forms.Label()
-        Me.txtFilterFaaliat = New System.Windows.Forms.TextBox()
+        Me.lblFilterNoeFaaliat = New System.Windows.Forms.Label()
+        Me.txtFilterNoeFaaliat = New System.Windows.Forms.TextBox()
         Me.lblFilterUser = New System.Windows.Forms.Label()
         Me.txtFilterUser = New System.Windows.Forms.TextBox()
         Me.lblPassword = New System.Windows.Forms.Label()
@@ -123,21 +123,21 @@ Partial Class BulkCallForm
         Me.txtFilterActivity.Size = New System.Drawing.Size(160, 21)
         Me.txtFilterActivity.TabIndex = 8
         '
-        'lblFilterFaaliat
+        'lblFilterNoeFaaliat
         '
-        Me.lblFilterFaaliat.AutoSize = True
-        Me.lblFilterFaaliat.Location = New System.Drawing.Point(630, 49)
-        Me.lblFilterFaaliat.Name = "lblFilterFaaliat"
-        Me.lblFilterFaaliat.Size = New System.Drawing.Size(60, 13)
-        Me.lblFilterFaaliat.TabIndex = 9
-        Me.lblFilterFaaliat.Text = "نوع فعالیت:"
+        Me.lblFilterNoeFaaliat.AutoSize = True
+        Me.lblFilterNoeFaaliat.Location = New System.Drawing.Point(630, 49)
+        Me.lblFilterNoeFaaliat.Name = "lblFilterNoeFaaliat"
+        Me.lblFilterNoeFaaliat.Size = New System.Drawing.Size(60, 13)
+        Me.lblFilterNoeFaaliat.TabIndex = 9
+        Me.lblFilterNoeFaaliat.Text = "نوع فعالیت:"
         '
-        'txtFilterFaaliat
+        'txtFilterNoeFaaliat
         '
-        Me.txtFilterFaaliat.Location = New System.Drawing.Point(710, 46)
-        Me.txtFilterFaaliat.Name = "txtFilterFaaliat"
-        Me.txtFilterFaaliat.Size = New System.Drawing.Size(120, 21)
-        Me.txtFilterFaaliat.TabIndex = 10
+        Me.txtFilterNoeFaaliat.Location = New System.Drawing.Point(710, 46)
+        Me.txtFilterNoeFaaliat.Name = "txtFilterNoeFaaliat"
+        Me.txtFilterNoeFaaliat.Size = New System.Drawing.Size(120, 21)
+        Me.txtFilterNoeFaaliat.TabIndex = 10
         '
         'lblFilterUser
         '
@@ -233,8 +233,8 @@ Partial Class BulkCallForm
         Me.Controls.Add(Me.lblPassword)
         Me.Controls.Add(Me.txtFilterUser)
         Me.Controls.Add(Me.lblFilterUser)
-        Me.Controls.Add(Me.txtFilterFaaliat)
-        Me.Controls.Add(Me.lblFilterFaaliat)
+        Me.Controls.Add(Me.txtFilterNoeFaaliat)
+        Me.Controls.Add(Me.lblFilterNoeFaaliat)
         Me.Controls.Add(Me.txtFilterActivity)
         Me.Controls.Add(Me.lblFilterActivity)
         Me.Controls.Add(Me.btnShowOnes)
@@ -263,8 +263,8 @@ Partial Class BulkCallForm
     Friend WithEvents btnShowOnes As Button
     Friend WithEvents lblFilterActivity As Label
     Friend WithEvents txtFilterActivity As TextBox
-    Friend WithEvents lblFilterFaaliat As Label
-    Friend WithEvents txtFilterFaaliat As TextBox
+    Friend WithEvents lblFilterNoeFaaliat As Label
+    Friend WithEvents txtFilterNoeFaaliat As TextBox
     Friend WithEvents lblFilterUser As Label
     Friend WithEvents txtFilterUser As TextBox
     Friend WithEvents lblPassword As Label

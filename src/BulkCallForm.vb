@@ -33,7 +33,7 @@ Public Class BulkCallForm
         AddHandler txtPassword.TextChanged, AddressOf PasswordChanged
         AddHandler txtFilterUser.TextChanged, AddressOf FilterChanged
         AddHandler txtFilterActivity.TextChanged, AddressOf FilterChanged
-        AddHandler txtFilterFaaliat.TextChanged, AddressOf FilterChanged
+        AddHandler txtFilterNoeFaaliat.TextChanged, AddressOf FilterChanged
     End Sub
 
     ''' <summary>
@@ -50,7 +50,7 @@ Public Class BulkCallForm
         ' nothing and cannot overwrite the stored filters still to be read with empty boxes.
         txtAudioFile.Text = settings?.AutoDialMessagePath
         txtFilterActivity.Text = settings?.AutoDialActivityFilter
-        txtFilterFaaliat.Text = settings?.AutoDialNoeFaaliatFilter
+        txtFilterNoeFaaliat.Text = settings?.AutoDialNoeFaaliatFilter
         txtFilterUser.Text = settings?.AutoDialUserFilter
         _settings = settings
 
@@ -130,7 +130,7 @@ Public Class BulkCallForm
 
         _settings.AutoDialUserFilter = txtFilterUser.Text.Trim()
         _settings.AutoDialActivityFilter = txtFilterActivity.Text.Trim()
-        _settings.AutoDialNoeFaaliatFilter = txtFilterFaaliat.Text.Trim()
+        _settings.AutoDialNoeFaaliatFilter = txtFilterNoeFaaliat.Text.Trim()
         _saveSettings?.Invoke()
     End Sub
 
@@ -300,7 +300,7 @@ Public Class BulkCallForm
     ''' filters are not copied.
     ''' </summary>
     Private Function CreateSettingsForWorker(offset As Integer) As SoftPhoneSettings
-        Dim settings As New SoftPhoneSettings() With {
+        Return New SoftPhoneSettings() With {
             .SipServerIp = _settings.SipServerIp,
             .SipServerPort = _settings.SipServerPort,
             .SipUsername = _settings.SipUsername,
@@ -314,7 +314,6 @@ Public Class BulkCallForm
             .IncomingRingTonePath = _settings.IncomingRingTonePath,
             .AutoDialMessagePath = _settings.AutoDialMessagePath
         }
-        Return settings
     End Function
 
     ''' <summary>

@@ -155,7 +155,7 @@ Public Class frmlevelsupport
 
 
     Public Function IsCorerctShomareMoshtari(ShomareMoshtari) As Boolean
-        Dim DtCodearmafzar As New DataTable
+        Dim DtCodearmafzar As DataTable
         Dim ObjD As New DialsWriter
         ' Single quotes are doubled because the code is placed inside a SQL string literal. The
         ' lookup runs even for an empty code, but an empty code always returns False.
@@ -172,7 +172,7 @@ Public Class frmlevelsupport
     End Function
 
     Public Function LevelSupport(ShomareMoshtari) As String
-        Dim DtCodearmafzar As New DataTable
+        Dim DtCodearmafzar As DataTable
         Dim ObjD As New DialsWriter
         ' Only the first matching row's fldTypeSupport is used. No row or a NULL value gives an
         ' empty string.
