@@ -1019,6 +1019,7 @@ Public Class Form1
         Dim dlg As New ExtensionsForm(LocalExtensionStore.Load())
         AddHandler dlg.Saved, AddressOf LoadExtensionButtons
         dlg.ShowDialog(Me)
+        dlg.Dispose()
     End Sub
 
     ''' <summary>
@@ -1270,6 +1271,7 @@ Public Class Form1
     Private Sub btnLevelSupport_Click(sender As Object, e As EventArgs)
         Dim frm As New frmlevelsupport(_settings)
         frm.ShowDialog(Me)
+        frm.Dispose()
     End Sub
 
     ''' <summary>

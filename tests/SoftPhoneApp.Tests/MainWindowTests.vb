@@ -208,7 +208,9 @@ Public Class MainWindowTests
     Public Sub ManageExtensionsMakesButtons()
         Dim form = OpenMainWindow(NewSettings("7601", 5212))
         Try
+            Dim shown As Form = Nothing
             DialogHandler = Sub(dialog)
+                                shown = dialog
                                 Dim grid = Field(Of DataGridView)(dialog, "dgvExtensions")
                                 grid.Rows.Clear()
                                 grid.Rows.Add("Sales", "7611")
@@ -217,6 +219,7 @@ Public Class MainWindowTests
                                 Field(Of Button)(dialog, "btnSave").PerformClick()
                             End Sub
             Field(Of Button)(form, "_btnManageExtensions").PerformClick()
+            Assert.True(shown.IsDisposed)
             Dim flow = Field(Of FlowLayoutPanel)(form, "_extensionsFlow")
             Assert.Equal({"7611", "7612"}, flow.Controls.Cast(Of Control)().Select(Function(b) CStr(b.Tag)))
             Assert.Equal(3, LocalExtensionStore.Load().Count)
@@ -254,7 +257,7 @@ Public Class MainWindowTests
         End Try
     End Sub
 
-    ''' <summary>Job 18 opens the level-support form; job 24's hot key message brings the window back.</summary>
+    ''' <summary>Jobs 17 and 18 open the level-support form; job 24's hot key message brings the window back.</summary>
     <Fact>
     Public Sub SecondLevelSupportButtonAndHotKey()
         Dim form = OpenMainWindow(NewSettings("7701", 5222))
@@ -263,6 +266,14 @@ Public Class MainWindowTests
             Click(form, "btnLevelSupportApi")
             Dim opened = Application.OpenForms.OfType(Of frmlevelsupport)().Except(before).Single()
             opened.Close()
+            ' The first level-support button's modal dialog is disposed once it closes.
+            Dim dialogShown As Form = Nothing
+            DialogHandler = Sub(dialog)
+                                dialogShown = dialog
+                                dialog.Close()
+                            End Sub
+            Click(form, "btnLevelSupport")
+            Assert.True(dialogShown.IsDisposed)
 
             form.WindowState = FormWindowState.Minimized
             Dim hotKey = Message.Create(form.Handle, &H312, New IntPtr(1001), IntPtr.Zero)
